@@ -1,0 +1,11 @@
+namespace LorviTia.MSOffice.Common.My
+{
+    [System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never), System.CodeDom.Compiler.GeneratedCode("MyTemplate", "8.0.0.0")]
+    internal class MyApplication : Microsoft.VisualBasic.ApplicationServices.ApplicationBase
+    {
+        [System.Diagnostics.DebuggerNonUserCode]
+        public MyApplication()
+        {
+        }
+    }
+}
