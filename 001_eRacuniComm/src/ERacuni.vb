@@ -667,25 +667,12 @@ Public Class ERacuni
     End Function
 
     ''' <summary>
-    ''' CREATED maps to 10 "U pripremi", DELIVERED and RECEIVED to 40 "Dostavljen", and REJECTED to
-    ''' 50 "Neuspjelo slanje". Everything else gives -1, which AzurirajDokumente treats as "leave
-    ''' unchanged". No provider status maps to 30, 45 or 60.
+    ''' The connector's own mapping, the codes the send path stores: Pending maps to 30 "Poslan",
+    ''' Delivered to 40 "Dostavljen", Accepted to 45 and Rejected to 50 "Neuspjelo slanje".
+    ''' Everything else gives -1, which AzurirajDokumente treats as "leave unchanged".
     ''' </summary>
     Private Function MapirajUnifiedStatus(ByVal status As ERacunConnector.Models.InvoiceStatus) As Integer
-        Select Case status
-            Case ERacunConnector.Models.InvoiceStatus.INVOICE_STATUS_CREATED
-                Return 10
-            Case ERacunConnector.Models.InvoiceStatus.INVOICE_STATUS_DELIVERED
-                Return 40
-            Case ERacunConnector.Models.InvoiceStatus.INVOICE_STATUS_RECEIVED
-                Return 40
-            Case ERacunConnector.Models.InvoiceStatus.INVOICE_STATUS_REJECTED
-                Return 50
-            Case ERacunConnector.Models.InvoiceStatus.INVOICE_STATUS_UNKNOWN
-                Return -1
-            Case Else
-                Return -1
-        End Select
+        Return ERacunConnector.Models.InvoiceStatusMapper.ToUnifiedStatusCode(status).GetValueOrDefault(-1)
     End Function
 
     ''' <summary>
@@ -721,31 +708,7 @@ Public Class ERacuni
     ''' Throws InvalidOperationException for an unsupported provider, so callers must catch it.
     ''' </summary>
     Public Function KreirajConnectorZaTrenutnogProvidera() As ERacunConnector.ERacunConnector
-        Select Case kOpcijeTvrtka.eProvider
-            Case eRacunProvider.MojEracun.GetDescription
-                Dim _MojEracunOptions As New ERacunConnector.ProviderOptions With
-                    {.BaseUrl = MojERacunBaseUrl, .ApiKey = "MOJERACUN_API_KEY_PLACEHOLDER", .Username = kOpcijeTvrtka.eRacuniUser, .Password = kOpcijeTvrtka.eRacuniPass, .AdditionalSettings = New Dictionary(Of String, String) From
-                    {
-                         {"CompanyId", kOpcijeTvrtka.OIB},
-                         {"CompanyBu", String.Empty},
-                         {"SoftwareId", kOpcijeTvrtka.eSoftwareID}
-                    }}
-
-                Return ERacunConnector.ERacunConnector.Create(ERacunConnector.ProviderType.MojEracun, _MojEracunOptions)
-            Case eRacunProvider.EPoslovanje.GetDescription
-                Dim _ePoslovanjeOptions As New ERacunConnector.ProviderOptions With
-                    {
-                        .BaseUrl = EPoslovanjeBaseUrl,
-                        .ApiKey = kOpcijeTvrtka.eRacuniApiKey,
-                        .AdditionalSettings = New Dictionary(Of String, String) From
-                        {
-                            {"SoftwareId", kOpcijeTvrtka.eSoftwareID}
-                        }
-                    }
-                Return ERacunConnector.ERacunConnector.Create(ERacunConnector.ProviderType.EPoslovanje, _ePoslovanjeOptions)
-            Case Else
-                Throw New InvalidOperationException("Nepodržani provider.")
-        End Select
+        Return ConnectorFactory.KreirajKonektor(kOpcijeTvrtka)
     End Function
 
     ''' <summary>
@@ -2421,6 +2384,7 @@ Public Class ERacuni
         Dim str1 As String
 
         str1 = xmlNode("OutgoingInvoice")("ElectronicID")?.InnerText
+        xmlNodeAtt = xmlNode("OutgoingInvoice")("AttachedDocumentEnvelope")("AttachedDocument")
         If String.IsNullOrEmpty(str1) Then
             str1 = DajOIBPosiljatelj(xmlNode, xmlNodeAtt) & DajBrojRacuna(xmlNode, xmlNodeAtt) & DajDatumRacuna(xmlNode, xmlNodeAtt)
         End If
@@ -2443,7 +2407,6 @@ Public Class ERacuni
         _redakZapis("VrstaDokumenta") = -2
         _redakZapis("StatusDokumenta") = 40
         _redakZapis("DatumObrade") = Now()
-        xmlNodeAtt = xmlNode("OutgoingInvoice")("AttachedDocumentEnvelope")("AttachedDocument")
         _redakZapis("ElectronicID") = str1
         _redakZapis("NAZIV_SENDER") = DajNazivPosiljatelj(xmlNode, xmlNodeAtt)
         _redakZapis("OIB_SENDER") = DajOIBPosiljatelj(xmlNode, xmlNodeAtt)
@@ -2662,8 +2625,8 @@ Public Class ERacuni
             If xmlNodeAtt1("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:RegistrationName") IsNot Nothing Then
                 _pomString = xmlNodeAtt1("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
             ElseIf xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty") IsNot Nothing Then
-                If xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty")("cac:PartyName").FirstChild IsNot Nothing Then
-                    _pomString = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty")("cac:PartyName").FirstChild.InnerText
+                If xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty")("cac:Party")("cac:PartyName").FirstChild IsNot Nothing Then
+                    _pomString = xmlNode("OutgoingInvoice")("InvoiceEnvelope")("Invoice")("cac:AccountingCustomerParty")("cac:Party")("cac:PartyName").FirstChild.InnerText
                 Else
                     _pomString = String.Empty
                 End If

@@ -1,4 +1,4 @@
-Module Module1
+Public Module Module1
 
     Public kOpcijeLokalno As Tipovi.OpcijeLokalno
     Public kOpcijeOperater As Tipovi.OpcijeOperater

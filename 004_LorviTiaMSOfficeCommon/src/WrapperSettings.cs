@@ -129,7 +129,6 @@ namespace LorviTia.MSOffice.Common
             // The result has the same rank and lengths as the source, every lower bound is 0 and
             // every element is object.
             int rank = arr.Rank;
-            int fake = 0;
 
             lengthArr = new int[rank];
             lowerBoundArr = new int[rank];
@@ -147,42 +146,20 @@ namespace LorviTia.MSOffice.Common
             // Elements are typed object, so value types taken from the source are boxed.
             System.Array ret = System.Array.CreateInstance(typeof(object), lengthArr, targetLowerBoundArr);
 
-            int iColumn;
-            int iLength;
-            object param;
-
-            for (int iRow = 0; iRow <= rank - 1; iRow++)
+            // Walks every element in order; each index is the source index less its lower bound,
+            // so rows stay rows and columns stay columns.
+            int[] index = new int[rank];
+            int[] sourceIndex = new int[rank];
+            for (int n = 0; n < arr.Length; n++)
             {
-                // Proijdu cely radek
-                iLength = lengthArr[iRow];
-                int iTargetColumn;
-                for (iColumn = 0; iColumn <= iLength - 1; iColumn++)
+                int rest = n;
+                for (int d = rank - 1; d >= 0; d--)
                 {
-                    int column;
-                    int row;
-                    while (true)
-                    {
-                        column = (iRow + fake);
-                        row = (iColumn + lowerBoundArr[iRow]);
-
-                        try
-                        {
-                            param = (arr.GetValue(row, column));
-                            break;
-                        }
-                        catch (IndexOutOfRangeException)
-                        {
-                            // The column offset keeps growing across later reads, so an offset
-                            // found once is used for every following element.
-                            fake++;
-                        }
-                    }
-
-                    iTargetColumn = (iColumn);
-                    // Values are written with the column and row indices swapped compared with how
-                    // they were read.
-                    ret.SetValue(param, iTargetColumn, iRow);
+                    index[d] = rest % lengthArr[d];
+                    rest /= lengthArr[d];
+                    sourceIndex[d] = index[d] + lowerBoundArr[d];
                 }
+                ret.SetValue(arr.GetValue(sourceIndex), index);
             }
 
             return ret;

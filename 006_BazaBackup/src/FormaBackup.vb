@@ -62,6 +62,7 @@ Public Class FormaBackup
             If Directory.Exists(_PodatciDirektorij) Then
                 c = "3*" & _PodatciDirektorij & "*" & strFileOUT
             Else
+                Me.Close()
                 Exit Sub
             End If
         Else
@@ -490,7 +491,7 @@ Public Class FormaBackup
                 Else
                     LZMA.Kompresor.DecompressFileLZMA(strFileIN, strBazaTemp)
                 End If
-                RestoreFileGreska(strBazaTemp, strFileOUT)
+                If Not RestoreFileGreska(strBazaTemp, strFileOUT) Then Exit Sub
 
             End If
 
@@ -529,14 +530,11 @@ Public Class FormaBackup
     ''' <summary>
     ''' Rebuilds the database at m_str_file_aut from the copy at strFilePath, table by table. Target
     ''' views, triggers and tables are dropped, tables are recreated from the attached copy's SQL
-    ''' and filled with its rows, and then the copy's triggers and views are created. Views and
+    ''' and filled with its rows, and then the copy's indexes, triggers and views are created. Views and
     ''' triggers go first and come back last because they depend on the tables; creating triggers
     ''' after the row copy keeps them from firing on the copied rows.
     ''' </summary>
     Private Function RestoreFileGreska(ByVal strFilePath As String, ByVal m_str_file_aut As String) As Boolean
-        ' This local shadows the form field of the same name, so the rebuild result never reaches
-        ' the completion handlers.
-        Dim daljeBackround As Boolean = False
         Using Connection As New Data.SQLite.SQLiteConnection("Data Source=" & m_str_file_aut & ";Version=3;New=False;Compress=True;")
             Dim CommandSQLite As Data.SQLite.SQLiteCommand
             Dim tnT As Data.SQLite.SQLiteTransaction = Nothing
@@ -544,7 +542,7 @@ Public Class FormaBackup
             Try
                 Connection.Open()
                 CommandSQLite = New Data.SQLite.SQLiteCommand("ATTACH DATABASE @putanja AS BB", Connection)
-                CommandSQLite.Parameters.AddWithValue("@putanja", strFilePath)
+                CommandSQLite.Parameters.AddWithValue("@putanja", Path.GetFullPath(strFilePath))
                 CommandSQLite.ExecuteNonQuery()
                 CommandSQLite.Parameters.Clear()
 
@@ -621,7 +619,7 @@ Public Class FormaBackup
                     CommandSQLite.ExecuteNonQuery()
                 Next
 
-                CommandSQLite.CommandText = "SELECT name, sql, type FROM BB.SQLITE_MASTER where type='trigger'"
+                CommandSQLite.CommandText = "SELECT name, sql, type FROM BB.SQLITE_MASTER where type='trigger' OR (type='index' AND sql IS NOT NULL)"
                 readerSqlite = CommandSQLite.ExecuteReader
                 tabelaSpisak.Rows.Clear()
 

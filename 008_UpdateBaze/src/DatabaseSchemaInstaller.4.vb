@@ -137,7 +137,6 @@ Partial Public Class DatabaseSchemaInstaller
             DBWork = String.Empty
 
             ' ovo je baza JEZICI
-            If System.IO.File.Exists(Path.Combine(sPath, "Jezici.sqlite")) = False Then
                 DBWork = "Data Source=" & sPath & "\Jezici.sqlite;Version=3;New=True;Compress=True"
                 DBWork = DBWork.Replace("\", "/")
                 Using dbvezaTable As New SQLiteConnection(DBWork)
@@ -189,7 +188,6 @@ Partial Public Class DatabaseSchemaInstaller
                         Exit Sub
                     End If
                 End Using
-            End If
 
             ' ovo je baza Fakturiranje.. to je baza similar kao Baza.db početna
             ' bitno je samo da postoji sama datoteka

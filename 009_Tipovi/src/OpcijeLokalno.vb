@@ -655,7 +655,7 @@ Public Class OpcijeLokalno
 
         Set(ByVal nVar As Byte)
             _IspisPOSBold = nVar ' 0=standard 1=BOLD
-            NotifyPropertyChanged("IspisPOS")
+            NotifyPropertyChanged("IspisPOSBold")
         End Set
     End Property
 
@@ -1706,7 +1706,9 @@ Public Class OpcijeLokalno
         _LocalConnectionString =
             ("Data Source=" & _LocalDataFolder & "\Jezici.sqlite;Version=3;New=False;Compress=True;FailIfMissing=True;").Replace("\", "/")
 
+        _Ucitavam = True
         UcitajOpcije()
+        _Ucitavam = False
         IDTvrtke = 0 'Ovo se vrijednost mora probit iako je vec učitana iz datoteke
         GenerirajConnectionString()
     End Sub

@@ -700,7 +700,7 @@ Public Class OpcijeTvrtka
         End Get
         Set(value As Boolean)
             _FiskalizacijaPocetakNumeracijaOdJedan = value
-            NotifyPropertyChanged("PocetakNumeracijaOdJedan")
+            NotifyPropertyChanged("FiskalizacijaPocetakNumeracijaOdJedan")
         End Set
     End Property
 
@@ -1499,7 +1499,7 @@ Public Class OpcijeTvrtka
         End Get
         Set(value As String)
             _eRacuniTaxSchemeId = value
-            NotifyPropertyChanged("RacuniTaxSchemeId")
+            NotifyPropertyChanged("eRacuniTaxSchemeId")
         End Set
     End Property
 
@@ -1648,7 +1648,7 @@ Public Class OpcijeTvrtka
     Public Property MerTpp_companyBu As String = String.Empty
 
 
-    Public Property MerTpp_OpisPlacanja As String = "Plaćanje rčuna br. "
+    Public Property MerTpp_OpisPlacanja As String = "Plaćanje računa br. "
     Public Property MerTpp_OpisPlacanjaBrojRacuna As Boolean = True
     Public Property MerTpp_IzvodiBanaka As Boolean
     Public Property MerTpp_DnevnoAzuriranje As Boolean ' Nakon prve prijave da li nastavlja učitavat unose ?

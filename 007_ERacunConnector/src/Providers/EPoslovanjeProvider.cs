@@ -218,7 +218,15 @@ namespace ERacunConnector.Providers
         {
             var response = await _httpClient.GetAsync("api/v2/ping", cancellationToken).ConfigureAwait(false);
             var responseJson = await ReadResponseContentAsync(response).ConfigureAwait(false);
-            var ping = Deserialize<PingResponse>(responseJson);
+            PingResponse ping;
+            try
+            {
+                ping = Deserialize<PingResponse>(responseJson);
+            }
+            catch (JsonException)
+            {
+                ping = null;
+            }
             return ping == null || string.IsNullOrWhiteSpace(ping.Status) ? responseJson : ping.Status;
         }
 

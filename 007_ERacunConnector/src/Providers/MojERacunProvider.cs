@@ -170,7 +170,15 @@ namespace ERacunConnector.Providers
         {
             var response = await _httpClient.GetAsync("apis/v2/Ping/", cancellationToken).ConfigureAwait(false);
             var content = await ReadResponseContentAsync(response).ConfigureAwait(false);
-            var pingResponse = Deserialize<PingResponse>(content);
+            PingResponse pingResponse;
+            try
+            {
+                pingResponse = Deserialize<PingResponse>(content);
+            }
+            catch (JsonException)
+            {
+                pingResponse = null;
+            }
 
             // When the body is not a JSON object with a Status, the raw body is returned.
             return pingResponse == null || string.IsNullOrWhiteSpace(pingResponse.Status) ? content : pingResponse.Status;

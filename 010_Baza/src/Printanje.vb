@@ -1,0 +1,6 @@
+''' <summary>
+''' The main program's printing class. Part 001 only keeps a field of this type (kPrintanje) and
+''' calls nothing on it.
+''' </summary>
+Public Class Printanje
+End Class
