@@ -2397,7 +2397,7 @@ Public Class ERacuni
         End If
         Dim _redakZapis As DataRow = _TablicaDokumenti.NewRow
 
-        Dim _str1 = "OutgoingInvoicesData"
+        Dim _str1 = "OutgoingInvoice"
         If Not xmlNode.InnerXml.Contains(_str1) Then
             _str1 = "ResponseDocument"
             If Not xmlNode.InnerXml.Contains(_str1) Then MsgBox("Nova vrsta")

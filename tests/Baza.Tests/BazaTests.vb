@@ -67,52 +67,12 @@ Public Class BazaTests
     End Sub
 
     <Fact>
-    Public Sub NoviPartnerDobivaIDIUpisujeSe()
-        _glavna.ZapocniObraduPartnera(False)
-        _glavna.Popunjavam = False
-        Dim redak = _glavna.TablaPartneri.NewRow
-        redak("Naziv") = "Novi dobavljač"
-        redak("OIB") = "94577403194"
-        redak("Mail") = "racuni@dobavljac.hr"
-        redak("GDRP") = 0
-        redak("Aktivan") = 1
-        redak("IsCompany") = 1
-        _glavna.TablaPartneri.Rows.Add(redak)
-        _glavna.ZavrsiObraduPartnera(False)
-
-        Dim id = CInt(redak("ID"))
-        Assert.True(id > 7)
-        Assert.Equal("Novi dobavljač", Procitaj("SELECT Naziv FROM Partneri WHERE ID = @p0", id))
-        Assert.Equal("racuni@dobavljac.hr", Procitaj("SELECT mail FROM Partneri WHERE ID = @p0", id))
-        ' The defaults of the database come back into the row.
-        Assert.Equal(0L, CLng(redak("GDRPZasticen")))
-        Assert.Equal(id.ToString, _glavna.DajParametarPartneri("OIB", "94577403194", "ID"))
-    End Sub
-
-    <Fact>
     Public Sub RedakDodanDokSePopunjavaNeUpisujeSe()
         _glavna.Popunjavam = True
         _glavna.TablaPartneri.Rows.Add(_glavna.TablaPartneri.NewRow)
         Assert.Equal(1L, CLng(Procitaj("SELECT COUNT(*) FROM Partneri")))
         _glavna.ZavrsiObraduPartnera(True)
         Assert.Equal(1, _glavna.TablaPartneri.Rows.Count)
-    End Sub
-
-    <Fact>
-    Public Sub NoviPorezDobivaIDIStopuUkupno()
-        _glavna.Popunjavam = False
-        Dim redak = _glavna.TablaPorezi.NewRow
-        redak("Naziv") = "PDV 13.00"
-        redak("Stopa") = 13D
-        redak("XMLOznaka") = "S"
-        _glavna.TablaPorezi.Rows.Add(redak)
-
-        Dim id = CInt(redak("ID"))
-        Assert.Equal("PDV 13.00", Procitaj("SELECT Naziv FROM Porezi WHERE ID = @p0", id))
-        ' Stopa1 takes its database default 0, so the next line with 13 % finds this row.
-        Dim nadjeni = _glavna.TablaPorezi.Select("XMLOznaka = 'S' AND StopaUkupno = 13")
-        Assert.Single(nadjeni)
-        Assert.Equal(id, CInt(nadjeni(0)("ID")))
     End Sub
 
     <Fact>

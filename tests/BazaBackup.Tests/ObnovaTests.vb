@@ -54,7 +54,7 @@ Public Class ObnovaTests
             Assert.True(Obnovi(arhiva, baza, poruke))
             Assert.Equal(0, poruke)
             Assert.Equal(40L, BrojArtikala(baza))
-            Assert.Equal(2L, Vrijednost(baza, "SELECT COUNT(*) FROM sqlite_master WHERE type = 'index' AND sql IS NOT NULL"))
+            Assert.Equal(2L, Vrijednost(baza, "SELECT COUNT(*) FROM sqlite_master WHERE type = 'index' AND tbl_name = 'Artikli'"))
             Assert.Equal(40L, Vrijednost(baza, "SELECT COUNT(*) FROM V_ARTIKLI"))
             Assert.Throws(Of SQLiteException)(Sub() Izvrsi(baza, "INSERT INTO Artikli (Sifra) VALUES ('S1')"))
         Finally

@@ -37,7 +37,7 @@ Public Module Pomoc
 
     ''' <summary>Clicks OK on the visible message boxes of process pid; returns how many.</summary>
     Public Function ZatvoriPoruke(ByVal pid As Integer) As Integer
-        Dim prozori = Xdotool("search --onlyvisible --pid " & pid & " --name ^OK$").Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim prozori = Xdotool("search --all --onlyvisible --pid " & pid & " --name ^OK$").Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
         For Each w In prozori
             Xdotool("mousemove --window " & w & " 5 5 click 1")
             Thread.Sleep(300)

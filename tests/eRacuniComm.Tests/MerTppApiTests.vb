@@ -6,7 +6,9 @@ Imports Newtonsoft.Json.Linq
 Imports Tipovi
 Imports Xunit
 
-''' <summary>MerTppApi against the payments stand-in (stubs/LokalniServisi, /mertpp/) on a free port.</summary>
+''' <summary>MerTppApi against the payments stand-in (stubs/LokalniServisi, /mertpp/) on a free port. MerTppApi sets the
+''' global kOpcijeTvrtka, so other tests that set it belong in the same collection.</summary>
+<Collection("kOpcijeTvrtka")>
 Public Class MerTppApiTests
     Implements IDisposable
 
@@ -100,7 +102,8 @@ Public Class MerTppApiTests
     Public Sub PrivolaVrijediKadSeOtvoriNjezinaAdresa()
         Dim adresa = Api.GetConsentURL(New List(Of String) From {Nas}).consentUrl
         Dim privola = Assert.Single(Api.GetConsents().Items)
-        Assert.Equal({Nas, "0"}, {privola.iban, privola.consentStatus.ToString()})
+        Assert.Equal(Nas, privola.iban)
+        Assert.Equal(0, privola.consentStatus)
 
         Odobri(adresa)
         privola = Assert.Single(Api.GetConsents().Items)
