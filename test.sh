@@ -4,7 +4,7 @@
 set -e
 cd "$(dirname "$0")"
 need=""
-for p in mono-complete xvfb xauth libsqlite3-0 openssl; do
+for p in mono-complete xvfb xauth libsqlite3-0 openssl xdotool; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then
@@ -17,4 +17,4 @@ if [ -n "$need" ]; then
   fi
 fi
 export MONO_IOMAP=all
-xvfb-run -a dotnet test Racuni.sln "$@"
+xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" dotnet test Racuni.sln "$@"

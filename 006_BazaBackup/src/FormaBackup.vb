@@ -833,8 +833,14 @@ Public Class FormaBackup
         Dim JePokrenuto As Boolean = True
 
         For Each Prc As Process In Process.GetProcesses
-            ' Contains is case-sensitive and matches any process whose name includes the text.
-            If Prc.ProcessName.Contains("Fakturiranje") Then
+            ' Contains is case-sensitive and matches any process whose name includes the text. A
+            ' process that ended after the list was taken has no name and is skipped.
+            Dim strNaziv As String = String.Empty
+            Try
+                strNaziv = Prc.ProcessName
+            Catch ex As InvalidOperationException
+            End Try
+            If strNaziv.Contains("Fakturiranje") Then
                 lbOpis.Text = "Za nastavak postupka potrebno je ugasiti drabeRauriranje !!!"
                 Application.DoEvents()
                 JePokrenuto = False

@@ -87,7 +87,7 @@ Public Class BazaBackupTests
         End Try
     End Sub
 
-    ''' <summary>The whole data folder to LZMA and back; the replaced folder is kept beside it.</summary>
+    ''' <summary>The whole data folder to LZMA and back, then UpdateBaze; the replaced folder is kept beside it.</summary>
     <Fact>
     Public Sub DirektorijPodatakaIObnova()
         Dim d = NovaMapa()
@@ -107,6 +107,7 @@ Public Class BazaBackupTests
             Assert.Equal(0, Pokreni("2*" & arhiva & "*" & podaci & "*0*" & Mapa))
             Assert.Equal("R-1", File.ReadAllText(Path.Combine(podaci, "1", "racun.txt")))
             Assert.Equal(40L, BrojArtikala(Path.Combine(podaci, "1", "Baza.db")))
+            Assert.Equal(1L, Vrijednost(Path.Combine(podaci, "1", "Baza.db"), "SELECT COUNT(*) FROM sqlite_master WHERE name = 'Verzije'"))
             Dim stara = Directory.GetDirectories(d, "Backup_*").Single()
             Assert.Equal(0L, BrojArtikala(Path.Combine(stara, "1", "Baza.db")))
         Finally

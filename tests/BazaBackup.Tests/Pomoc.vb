@@ -1,10 +1,15 @@
 Imports System.Data.SQLite
 Imports System.Threading
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Runs BazaBackup.exe, closes its message boxes, and makes the databases the tests use.</summary>
 Public Module Pomoc
 
     Public ReadOnly Mapa As String = AppDomain.CurrentDomain.BaseDirectory
+    ' The test process keeps a display connection open, so Xvfb does not reset (and refuse
+    ' connections) each time a started program closes.
+    Private ReadOnly Zaslon As System.Drawing.Rectangle = System.Windows.Forms.Screen.PrimaryScreen.Bounds
 
     ''' <summary>A new empty folder under the temp path.</summary>
     Public Function NovaMapa() As String
@@ -14,41 +19,46 @@ Public Module Pomoc
     End Function
 
     ''' <summary>
-    ''' Starts BazaBackup.exe with the "*"-separated arguments (spaces sent as "&lt;SPACE&gt;"), clicks
-    ''' OK on every message box it shows and waits until it closes. Returns the number of boxes closed.
+    ''' Starts BazaBackup.exe with the "*"-separated arguments (spaces sent as "&lt;SPACE&gt;"), closes
+    ''' every message box it shows and waits until it closes. Returns the number of boxes closed.
     ''' </summary>
     Public Function Pokreni(ByVal argumenti As String) As Integer
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(Mapa, "BazaBackup.exe") & """ """ & argumenti.Replace(" ", "<SPACE>") & """")
         psi.UseShellExecute = False
         Using p = Process.Start(psi)
-            Dim poruke = 0
+            Dim poruke As New HashSet(Of String)
             Dim kraj = DateTime.Now.AddSeconds(90)
             Try
                 While Not p.WaitForExit(300)
                     If DateTime.Now > kraj Then Throw New TimeoutException("BazaBackup.exe se nije zatvorio: " & argumenti)
-                    poruke += ZatvoriPoruke(p.Id)
+                    ZatvoriPoruke(poruke)
                 End While
             Finally
                 If Not p.HasExited Then p.Kill()
             End Try
-            Return poruke
+            Assert.Equal(0, p.ExitCode)
+            Return poruke.Count
         End Using
     End Function
 
-    ''' <summary>Clicks OK on the visible message boxes of process pid; returns how many.</summary>
-    Public Function ZatvoriPoruke(ByVal pid As Integer) As Integer
-        Dim prozori = Xdotool("search --all --onlyvisible --pid " & pid & " --name ^OK$").Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
-        For Each w In prozori
-            Xdotool("mousemove --window " & w & " 5 5 click 1")
-            Thread.Sleep(300)
+    ''' <summary>
+    ''' Presses Enter on each visible box titled "Greška" (the program's error title) and adds its
+    ''' window to zatvorene. The tests run one at a time, so every such box is the tested program's.
+    ''' </summary>
+    Public Sub ZatvoriPoruke(ByVal zatvorene As HashSet(Of String))
+        For Each w In Xdotool("search --onlyvisible --name ^Gre.*ka$").Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+            Xdotool("key --window " & w & " Return")
+            SyncLock zatvorene
+                zatvorene.Add(w)
+            End SyncLock
         Next
-        Return prozori.Length
-    End Function
+    End Sub
 
     Private Function Xdotool(ByVal argumenti As String) As String
         Dim psi As New ProcessStartInfo("xdotool", argumenti)
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
+        psi.RedirectStandardError = True
         Using p = Process.Start(psi)
             Dim izlaz = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
