@@ -576,51 +576,19 @@ Public Class ERacuni
     End Function
 
     ''' <summary>
-    ''' This asks the current provider for one document's status. On any error, including an
-    ''' unsupported provider, it shows a message and returns Nothing. The connector options must
-    ''' stay the same as in KreirajConnectorZaTrenutnogProvidera.
+    ''' This asks the current provider for one document's status, through the connector that
+    ''' KreirajConnectorZaTrenutnogProvidera builds. On any error, including an unsupported
+    ''' provider, it shows a message and returns Nothing.
     ''' </summary>
     Private Function DohvatiStatusZaElectronicId(ByVal electronicId As String) As ERacunConnector.Models.InvoiceStatusResult
         Using DijagnostikaERacuna.Pocni("ERacuni.DohvatiStatusZaElectronicId", "")
             Dim statusResult As ERacunConnector.Models.InvoiceStatusResult = Nothing
             Try
-                ' eProvider is compared with the enum descriptions, so the stored text must equal
-                ' one of them.
-                Select Case kOpcijeTvrtka.eProvider
-                    Case eRacunProvider.MojEracun.GetDescription
-                        ' MojEracun signs in with user name and password and names the company by
-                        ' its OIB; ePoslovanje is called with the API key only.
-                        Dim _MojEracunOptions As New ERacunConnector.ProviderOptions With
-                            {.BaseUrl = MojERacunBaseUrl, .ApiKey = "MOJERACUN_API_KEY_PLACEHOLDER", .Username = kOpcijeTvrtka.eRacuniUser, .Password = kOpcijeTvrtka.eRacuniPass, .AdditionalSettings = New Dictionary(Of String, String) From
-                            {
-                                {"CompanyId", kOpcijeTvrtka.OIB},
-                                {"CompanyBu", String.Empty},
-                                {"SoftwareId", kOpcijeTvrtka.eSoftwareID}
-                            }}
-
-                        Dim _MojeRacunConnector = ERacunConnector.ERacunConnector.Create(ERacunConnector.ProviderType.MojEracun, _MojEracunOptions)
-                        statusResult = DijagnostikaERacuna.Izmjeri(Of ERacunConnector.Models.InvoiceStatusResult)(
-                            "ERacuni.DohvatiStatusZaElectronicId.http",
-                            Function() _MojeRacunConnector.GetInvoiceStatusAsync(electronicId, New Threading.CancellationToken()).Result,
-                            "")
-                    Case eRacunProvider.EPoslovanje.GetDescription
-                        Dim _ePoslovanjeOptions As New ERacunConnector.ProviderOptions With
-                            {
-                                .BaseUrl = EPoslovanjeBaseUrl,
-                                .ApiKey = kOpcijeTvrtka.eRacuniApiKey,
-                                .AdditionalSettings = New Dictionary(Of String, String) From
-                                {
-                                    {"SoftwareId", kOpcijeTvrtka.eSoftwareID}
-                                }
-                            }
-                        Dim _ePoslovanjeConnector = ERacunConnector.ERacunConnector.Create(ERacunConnector.ProviderType.EPoslovanje, _ePoslovanjeOptions)
-                        statusResult = DijagnostikaERacuna.Izmjeri(Of ERacunConnector.Models.InvoiceStatusResult)(
-                            "ERacuni.DohvatiStatusZaElectronicId.http",
-                            Function() _ePoslovanjeConnector.GetInvoiceStatusAsync(electronicId, New Threading.CancellationToken()).Result,
-                            "")
-                    Case Else
-                        Throw New InvalidOperationException("Nepodržani provider za dohvat statusa.")
-                End Select
+                Dim _connector = KreirajConnectorZaTrenutnogProvidera()
+                statusResult = DijagnostikaERacuna.Izmjeri(Of ERacunConnector.Models.InvoiceStatusResult)(
+                    "ERacuni.DohvatiStatusZaElectronicId.http",
+                    Function() _connector.GetInvoiceStatusAsync(electronicId, New Threading.CancellationToken()).Result,
+                    "")
             Catch ex As Exception
                 DijagnostikaERacuna.Greska(ex)
                 MsgBox("Greška kod dohvaćanja statusa dokumenta!" & vbCrLf &

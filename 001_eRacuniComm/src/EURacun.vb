@@ -239,8 +239,7 @@ Public Class Price
 End Class
 
 Public Class PriceAmount
-    Public Property currencyID As String
-    Public Property Value As Decimal
+    Inherits Amount
 End Class
 
 Public Class AllowanceCharge

@@ -11,62 +11,47 @@ Public Class MerTppBaseRequest
     Public Property softwareId As String
 End Class
 
-Public Class MerTppPaymentRequest
+''' <summary>The payment service user's fields, which every request but getConsents sends.</summary>
+Public Class MerTppPsuRequest
     Inherits MerTppBaseRequest
     Public Property psuId As String
     Public Property psuIdType As String
     Public Property psuCorporateId As String
     Public Property psuCorporateIdType As String
+End Class
+
+Public Class MerTppPaymentRequest
+    Inherits MerTppPsuRequest
     Public Property payments As List(Of Payment)
 End Class
 
 Public Class MerTppGetPaymentsRequest
-    Inherits MerTppBaseRequest
-    Public Property psuId As String
-    Public Property psuIdType As String
-    Public Property psuCorporateId As String
-    Public Property psuCorporateIdType As String
+    Inherits MerTppPsuRequest
     Public Property merDateFrom As Date
     Public Property merDateTo As Date
 End Class
 
 ''' <summary>Asks for one payment by the service's id or by the ERP's own id.</summary>
 Public Class MerTppGetPaymentStatusRequest
-    Inherits MerTppBaseRequest
-    Public Property psuId As String
-    Public Property psuIdType As String
-    Public Property psuCorporateId As String
-    Public Property psuCorporateIdType As String
+    Inherits MerTppPsuRequest
     Public Property merPaymentId As String
     Public Property merERPPaymentId As String
 End Class
 
 Public Class MerTppGetAccountsRequest
-    Inherits MerTppBaseRequest
-    Public Property psuId As String
-    Public Property psuIdType As String
-    Public Property psuCorporateId As String
-    Public Property psuCorporateIdType As String
+    Inherits MerTppPsuRequest
     Public Property consentStatus As Integer
 End Class
 
 Public Class MerTppGetBankStatementsRequest
-    Inherits MerTppBaseRequest
-    Public Property psuId As String
-    Public Property psuIdType As String
-    Public Property psuCorporateId As String
-    Public Property psuCorporateIdType As String
+    Inherits MerTppPsuRequest
     Public Property consentStatus As Integer
     Public Property merDateFrom As Date
     Public Property merDateTo As Date
 End Class
 
 Public Class MerTppGetTransactionsRequest
-    Inherits MerTppBaseRequest
-    Public Property psuId As String
-    Public Property psuIdType As String
-    Public Property psuCorporateId As String
-    Public Property psuCorporateIdType As String
+    Inherits MerTppPsuRequest
     Public Property bookingStatus As String
     Public Property merDateFrom As Date
     Public Property merDateTo As Date
@@ -75,11 +60,7 @@ Public Class MerTppGetTransactionsRequest
 End Class
 
 Public Class MerTppGetConsentUrlRequest
-    Inherits MerTppBaseRequest
-    Public Property psuId As String
-    Public Property psuIdType As String
-    Public Property psuCorporateId As String
-    Public Property psuCorporateIdType As String
+    Inherits MerTppPsuRequest
     Public Property debtorAccount As List(Of OwnerAccount)
 End Class
 

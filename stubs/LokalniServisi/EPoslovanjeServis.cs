@@ -42,7 +42,7 @@ namespace LokalniServisi
             {
                 tvrtka = _spremiste.Prijava((string)z["vatId"], (string)z["username"], (string)z["password"]);
                 if (tvrtka == null) Greska(ctx, 401, "Unauthorized", "Neispravno korisničko ime, lozinka ili OIB.");
-                else ERacunSpremiste.Json(ctx, 200, new JObject { ["apiKey"] = tvrtka.ApiKljuc });
+                else Posluzitelj.Json(ctx, 200, new JObject { ["apiKey"] = tvrtka.ApiKljuc });
                 return;
             }
 
@@ -67,24 +67,24 @@ namespace LokalniServisi
                         return;
                     }
 
-                    ERacunSpremiste.Json(ctx, 200, new JObject { ["id"] = d.Id, ["insertedOn"] = d.Poslan.ToString("o"), ["message"] = "OK" });
+                    Posluzitelj.Json(ctx, 200, new JObject { ["id"] = d.Id, ["insertedOn"] = d.Poslan.ToString("o"), ["message"] = "OK" });
                     return;
 
                 case "api/v2/document/incoming":
                     var od = ERacunSpremiste.Vrijeme(ctx.Request.QueryString["insertedFrom"]);
-                    ERacunSpremiste.Json(ctx, 200, new JArray(_spremiste.Dokumenti
+                    Posluzitelj.Json(ctx, 200, new JArray(_spremiste.Dokumenti
                         .Where(x => x.PrimateljOib == tvrtka.Oib && (od == null || x.Poslan >= od)).Select(Stavka)));
                     return;
 
                 case "api/v2/document/get":
                     if (d == null) break;
                     ERacunSpremiste.Preuzet(tvrtka, d);
-                    ERacunSpremiste.Json(ctx, 200, new JObject { ["document"] = d.Xml });
+                    Posluzitelj.Json(ctx, 200, new JObject { ["document"] = d.Xml });
                     return;
 
                 case "api/v2/document/status":
                     if (d == null) break;
-                    ERacunSpremiste.Json(ctx, 200, Stavka(d));
+                    Posluzitelj.Json(ctx, 200, Stavka(d));
                     return;
 
                 case "api/v2/document/changestatus":
@@ -96,7 +96,7 @@ namespace LokalniServisi
                     }
 
                     if (d.Stanje != StanjeDokumenta.Odbijen) d.Promijeni(StanjeDokumenta.Odbijen, (string)z["note"]);
-                    ERacunSpremiste.Json(ctx, 200, Stavka(d));
+                    Posluzitelj.Json(ctx, 200, Stavka(d));
                     return;
 
                 case "api/v2/ereporting/paid":
@@ -104,7 +104,7 @@ namespace LokalniServisi
                     if (d == null) break;
                     d.Promijeni(StanjeDokumenta.Placen, string.Format(CultureInfo.InvariantCulture,
                         "{0} {1} (način {2})", (string)z["paymentDate"], (decimal?)z["paidAmount"], (int?)z["paymentType"]));
-                    ERacunSpremiste.Json(ctx, 200, Stavka(d));
+                    Posluzitelj.Json(ctx, 200, Stavka(d));
                     return;
 
                 case "api/v2/ereporting/rejected":
@@ -118,7 +118,7 @@ namespace LokalniServisi
                     d = d ?? PoPodacima(tvrtka, z);
                     if (d == null || d.PrimateljOib != tvrtka.Oib) break;
                     if (d.Stanje != StanjeDokumenta.Odbijen) d.Promijeni(StanjeDokumenta.Odbijen, (string)z["rejectionReason"]);
-                    ERacunSpremiste.Json(ctx, 200, Stavka(d));
+                    Posluzitelj.Json(ctx, 200, Stavka(d));
                     return;
 
                 default:
@@ -159,6 +159,6 @@ namespace LokalniServisi
         };
 
         private static void Greska(HttpListenerContext ctx, int status, string greska, string opis) =>
-            ERacunSpremiste.Json(ctx, status, new JObject { ["error"] = greska, ["details"] = opis });
+            Posluzitelj.Json(ctx, status, new JObject { ["error"] = greska, ["details"] = opis });
     }
 }

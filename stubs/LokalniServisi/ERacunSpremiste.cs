@@ -7,7 +7,6 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
-using System.Net;
 using System.Xml;
 using System.Xml.Linq;
 using Newtonsoft.Json.Linq;
@@ -128,9 +127,6 @@ namespace LokalniServisi
         /// <summary>Reads a time a caller sends; without an offset it is local time.</summary>
         public static DateTime? Vrijeme(string tekst) =>
             string.IsNullOrWhiteSpace(tekst) ? (DateTime?)null : DateTime.Parse(tekst, CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal);
-
-        public static void Json(HttpListenerContext ctx, int status, JToken tijelo) =>
-            Posluzitelj.Odgovori(ctx, status, "application/json", tijelo.ToString(Newtonsoft.Json.Formatting.None));
 
         private static string Dijete(XElement e, string ime) =>
             e.Elements().FirstOrDefault(x => x.Name.LocalName == ime)?.Value.Trim();

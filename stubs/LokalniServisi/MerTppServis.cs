@@ -178,9 +178,9 @@ namespace LokalniServisi
             && (z["merDateTo"] == null || vrijeme.Date <= ((DateTime)z["merDateTo"]).Date);
 
         private static void Uspjeh(HttpListenerContext ctx, JToken tijelo) =>
-            Posluzitelj.Odgovori(ctx, 200, "application/json", tijelo.ToString());
+            Posluzitelj.Json(ctx, 200, tijelo);
 
         private static void Greska(HttpListenerContext ctx, int status, string poruka) =>
-            Posluzitelj.Odgovori(ctx, status, "application/json", new JObject { ["code"] = status.ToString(), ["message"] = poruka }.ToString());
+            Posluzitelj.Json(ctx, status, new JObject { ["code"] = status.ToString(), ["message"] = poruka });
     }
 }

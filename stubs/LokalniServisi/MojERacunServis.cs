@@ -25,7 +25,7 @@ namespace LokalniServisi
             put = put.TrimEnd('/').ToLowerInvariant();
             if (put == "apis/v2/ping")
             {
-                ERacunSpremiste.Json(ctx, 200, new JObject { ["Status"] = "OK", ["Message"] = "moj-eRačun (LokalniServisi)" });
+                Posluzitelj.Json(ctx, 200, new JObject { ["Status"] = "OK", ["Message"] = "moj-eRačun (LokalniServisi)" });
                 return;
             }
 
@@ -55,24 +55,24 @@ namespace LokalniServisi
                     catch (System.FormatException ex)
                     {
                         // No ElectronicId: the reasons go back in File.Messages.
-                        ERacunSpremiste.Json(ctx, 200, new JObject { ["ElectronicId"] = 0, ["File"] = new JObject { ["Messages"] = new JArray(ex.Message) } });
+                        Posluzitelj.Json(ctx, 200, new JObject { ["ElectronicId"] = 0, ["File"] = new JObject { ["Messages"] = new JArray(ex.Message) } });
                         return;
                     }
 
-                    ERacunSpremiste.Json(ctx, 200, Stavka(d));
+                    Posluzitelj.Json(ctx, 200, Stavka(d));
                     return;
 
                 case "apis/v2/queryinbox":
                     var od = ERacunSpremiste.Vrijeme((string)z["From"]);
                     bool neisporuceni = (string)z["Filter"] == "Undelivered";
-                    ERacunSpremiste.Json(ctx, 200, new JArray(_spremiste.Dokumenti
+                    Posluzitelj.Json(ctx, 200, new JArray(_spremiste.Dokumenti
                         .Where(x => x.PrimateljOib == tvrtka.Oib && (od == null || x.Poslan >= od) && (id == null || x.Id == id)
                             && (!neisporuceni || x.Stanje == StanjeDokumenta.Poslan))
                         .Select(Stavka)));
                     return;
 
                 case "apis/v2/queryoutbox":
-                    ERacunSpremiste.Json(ctx, 200, new JArray(_spremiste.Dokumenti
+                    Posluzitelj.Json(ctx, 200, new JArray(_spremiste.Dokumenti
                         .Where(x => x.PosiljateljOib == tvrtka.Oib && (id == null || x.Id == id)).Select(Stavka)));
                     return;
 
@@ -89,7 +89,7 @@ namespace LokalniServisi
                     if (d == null) break;
                     d.Promijeni(StanjeDokumenta.Placen, string.Format(System.Globalization.CultureInfo.InvariantCulture,
                         "{0} {1} (način {2})", (string)z["PaymentDate"], (decimal?)z["PaymentAmount"], (int?)z["PaymentMethod"]));
-                    ERacunSpremiste.Json(ctx, 200, Stavka(d));
+                    Posluzitelj.Json(ctx, 200, Stavka(d));
                     return;
 
                 case "api/fiscalization/reject":
@@ -104,7 +104,7 @@ namespace LokalniServisi
                     d = id.HasValue ? _spremiste.Nadji(tvrtka, id.Value) : PoPodacima(tvrtka, z);
                     if (d == null || d.PrimateljOib != tvrtka.Oib) break;
                     d.Promijeni(StanjeDokumenta.Odbijen, vrsta + ": " + (string)(z["RejectionReasonDescription"] ?? z["RejectReason"]));
-                    ERacunSpremiste.Json(ctx, 200, Stavka(d));
+                    Posluzitelj.Json(ctx, 200, Stavka(d));
                     return;
 
                 default:
@@ -136,6 +136,6 @@ namespace LokalniServisi
         };
 
         private static void Greska(HttpListenerContext ctx, int status, string poruka) =>
-            ERacunSpremiste.Json(ctx, status, new JObject { ["Message"] = poruka });
+            Posluzitelj.Json(ctx, status, new JObject { ["Message"] = poruka });
     }
 }

@@ -85,6 +85,9 @@ namespace LokalniServisi
             ctx.Response.OutputStream.Close();
         }
 
+        public static void Json(HttpListenerContext ctx, int status, JToken tijelo) =>
+            Odgovori(ctx, status, "application/json", tijelo.ToString(Newtonsoft.Json.Formatting.None));
+
         public void Dispose()
         {
             try { _listener.Stop(); _listener.Close(); } catch { }
