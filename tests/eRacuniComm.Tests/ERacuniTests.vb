@@ -127,7 +127,7 @@ Public Class ERacuniTests
         Dim poslan = Assert.Single(a.TablicaDokumenti.Select("ElectronicID = '" & id & "'"))
         Assert.Equal({"1", OibB}, {poslan("VrstaDokumenta").ToString, poslan("KolonaOIB").ToString})
         Assert.Equal(vrsta.ToString(), Skalar("A", "SELECT eProvider FROM ERacuni WHERE ElectronicID = @v", id))
-        Dim status = CInt(Skalar("A", "SELECT StatusDokumenta FROM ERacuni WHERE ElectronicID = @v", id))
+        Assert.Equal(30, CInt(Skalar("A", "SELECT StatusDokumenta FROM ERacuni WHERE ElectronicID = @v", id)))
 
         Dim b = Tvrtka("B", OibB, provider)
         b.PreuzmiDokumente(String.Empty)
@@ -154,10 +154,10 @@ Public Class ERacuniTests
         Dim trosak = Assert.Single(ulazni.DodatniTroskovi.Rows.Cast(Of DataRow))
         Assert.Equal({"1", "Prijevoz", "10", porez.ToString}, {trosak("Vrsta").ToString, trosak("Razlog").ToString, CDec(trosak("Iznos")).ToString("0"), trosak("IDPorez").ToString})
 
-        ' The sender polls: moj-eRačun's "sent" reply is stored as 45, which the poll of all (10, 20, 30) skips.
+        ' The sender polls all its sent ones (10, 20, 30) and sees the delivery.
         a = Tvrtka("A", OibA, provider)
-        Assert.Equal(status, a.StatusElectronicID(id))
-        Assert.Equal({id}, a.AzurirajDokumente(If(status = 30, String.Empty, id)))
+        Assert.Equal(30, a.StatusElectronicID(id))
+        Assert.Equal({id}, a.AzurirajDokumente(String.Empty))
         Assert.Equal(40, a.StatusElectronicID(id))
         Assert.Equal(40L, CLng(Skalar("A", "SELECT StatusDokumenta FROM ERacuni WHERE ElectronicID = @v", id)))
     End Function

@@ -870,17 +870,16 @@ namespace ERacunConnector.Providers
         }
 
         /// <summary>
-        /// Codes not listed here, including 0, map to Unknown. Both 40 and 70 map to Delivered, and
-        /// both 45 and 50 map to Rejected.
+        /// Codes not listed here, including 0, map to Unknown. Both 20 and 30 map to Pending, both 40
+        /// and 70 map to Delivered, and both 45 and 50 map to Rejected.
         /// </summary>
         private static InvoiceStatus MapStatus(int statusId)
         {
             switch (statusId)
             {
                 case 20:
-                    return InvoiceStatus.Pending;
                 case 30:
-                    return InvoiceStatus.Accepted;
+                    return InvoiceStatus.Pending;
                 case 40:
                 case 70:
                     return InvoiceStatus.Delivered;
