@@ -1407,10 +1407,10 @@ Public Class OpcijeLokalno
                 xmlAttr = xmlDok.CreateAttribute(_property.Name)
                 Select Case _property.PropertyType.ToString
                     Case "System.String"
-                        If _property.Name = "eRacuniPass" Then
-                            If bOpcijeTvrtka.eRacuniPass.Length > 0 Then
-                                Dim enc As New Encoder("<ERACUNI_LOZINKA_KLJUC>")
-                                xmlAttr.Value = enc.EnigmaEncrypt(bOpcijeTvrtka.eRacuniPass)
+                        If {"eRacuniPass", "MerTpp_Password", "eRacuniCertifikatePass", "eRacuniApiKey"}.Contains(_property.Name) Then
+                            If _property.GetValue(classObject, Nothing).ToString.Length > 0 Then
+                                Dim enc As New Encoder("<ENCODER_KEY>")
+                                xmlAttr.Value = enc.EnigmaEncrypt(_property.GetValue(classObject, Nothing).ToString)
                                 enc = Nothing
                             End If
                         Else

@@ -129,17 +129,19 @@ Public Class OpcijeLokalnoTests
 
     <Fact>
     Public Sub SveOpcijeSeIzvezuIUvezu()
-        Dim tvrtka As New OpcijeTvrtka With {.IBAN = "HR1723600001101234565", .FakturaCijenaDecimala = 3}
+        Dim tvrtka As New OpcijeTvrtka With {.IBAN = "HR1723600001101234565", .FakturaCijenaDecimala = 3, .eRacuniPass = "Lozinka1",
+            .MerTpp_Password = "Mer lozinka", .eRacuniCertifikatePass = "Cert 1", .eRacuniApiKey = "kljuc-1"}
         Dim operater As New OpcijeOperater
         Lokalno.BazaBackPath = "/backup"
         Dim datoteka = Path.Combine(Mapa, "sve.xml")
         Assert.True(Lokalno.SpremiSettingsSVE(datoteka))
-        tvrtka.IBAN = ""
-        tvrtka.FakturaCijenaDecimala = 2
+        tvrtka = New OpcijeTvrtka
+        operater = New OpcijeOperater
         Lokalno.BazaBackPath = ""
 
         Assert.True(Lokalno.UcitajOpcijeFileSVE(datoteka))
-        Assert.Equal("HR1723600001101234565", tvrtka.IBAN)
+        Assert.Equal({"HR1723600001101234565", "Lozinka1", "Mer lozinka", "Cert 1", "kljuc-1"},
+                     {tvrtka.IBAN, tvrtka.eRacuniPass, tvrtka.MerTpp_Password, tvrtka.eRacuniCertifikatePass, tvrtka.eRacuniApiKey})
         Assert.Equal(3, tvrtka.FakturaCijenaDecimala)
         Assert.Equal("/backup", Lokalno.BazaBackPath)
     End Sub
