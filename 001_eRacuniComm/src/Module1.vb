@@ -125,7 +125,7 @@ Public Module Module1
             Case ".png", ".x-png" : innString = "image/png"
             Case ".potx" : innString = "application/vnd.openxmlformats-officedocument.presentationml.template"
             Case ".ppsx" : innString = "application/vnd.openxmlformats-officedocument.presentationml.slideshow"
-            Case ".ppt" : innString = "application/vnd.ms-powerpointtd"
+            Case ".ppt" : innString = "application/vnd.ms-powerpoint"
             Case ".pptx" : innString = "application/vnd.openxmlformats-officedocument.presentationml.presentation"
             Case ".ps" : innString = "application/postscript"
             Case ".qt" : innString = "video/quicktime"
