@@ -66,6 +66,7 @@ Public Class Range
 
                 If typ Is GetType(Array) Or typ.IsSubclassOf(GetType(Array)) Then
                     Dim hodnotaAsArray = DirectCast(hodnota, Array)
+                    hodnota = WrapperSettings.CorrectArrayToZeroBased(hodnotaAsArray)
                 End If
             End If
 

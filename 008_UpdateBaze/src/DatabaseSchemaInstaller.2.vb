@@ -2935,7 +2935,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
                                 WHERE ID = FakturaNormativ.IDFakturaArtikli
                            )
                ) AS Kolicina,
-           3 AS VrstaDokumenta,
+           1 AS VrstaDokumenta,
            t3.Naziv AS PartnerNaziv,
            IDArtikal,
            CASE WHEN (
@@ -2984,7 +2984,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
                                 WHERE ID = FakturaMaloNormativ.IDFakturaArtikli
                            )
                ) AS Kolicina,
-           3 AS VrstaDokumenta,
+           2 AS VrstaDokumenta,
            t3.Naziv AS PartnerNaziv,
            IDArtikal,
            CASE WHEN (
@@ -3064,7 +3064,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
                                 WHERE ID = DostavnicaMaloNormativ.IDDostavnicaArtikli
                            )
                ) AS Kolicina,
-           3 AS VrstaDokumenta,
+           4 AS VrstaDokumenta,
            t3.Naziv AS PartnerNaziv,
            IDArtikal,
            1 AS Broji

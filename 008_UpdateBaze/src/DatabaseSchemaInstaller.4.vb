@@ -115,7 +115,8 @@ Partial Public Class DatabaseSchemaInstaller
                     dbkomanda.CommandText = "VACUUM"
                     dbkomanda.ExecuteNonQuery()
                 Catch ex As Exception
-                    If dbTransaction IsNot Nothing Then
+                    ' A transaction already committed or rolled back has no connection left to roll back.
+                    If dbTransaction IsNot Nothing AndAlso dbTransaction.Connection IsNot Nothing Then
                         dbTransaction.Rollback()
                     End If
                     ' The connection string is added to the message so the user can see which file
@@ -173,7 +174,7 @@ Partial Public Class DatabaseSchemaInstaller
                         End If
 
                     Catch ex As Exception
-                        If dbTransaction IsNot Nothing Then
+                        If dbTransaction IsNot Nothing AndAlso dbTransaction.Connection IsNot Nothing Then
                             dbTransaction.Rollback()
                         End If
                         ErrSave = ex.Message
@@ -306,7 +307,7 @@ Partial Public Class DatabaseSchemaInstaller
                     dbkomanda.ExecuteNonQuery()
 
                 Catch ex As Exception
-                    If dbTransaction IsNot Nothing Then
+                    If dbTransaction IsNot Nothing AndAlso dbTransaction.Connection IsNot Nothing Then
                         dbTransaction.Rollback()
                     End If
                     ErrSave = ex.Message
@@ -357,7 +358,7 @@ Partial Public Class DatabaseSchemaInstaller
             dbkomanda.Parameters.Clear()
             dbkomanda.Parameters.Add(New SQLiteParameter("@ID", DbType.Int32))
             dbkomanda.Parameters.Add(New SQLiteParameter("@IDAvans", DbType.Int32))
-            dbkomanda.CommandText = "UPDATE AvansRacunPorezi  SET Osnovica = (SELECT Ukupno FROM AvansRacun WHERE ID = @IDAvans) - (SELECT SUM(Osnovica) FROM AvansRacunPorezi T1 WHERE T1.IDAvans = @IDAvans AND Osnovica >0) WHERE ID = @ID"
+            dbkomanda.CommandText = "UPDATE AvansRacunPorezi  SET Osnovica = (SELECT Ukupno FROM AvansRacun WHERE ID = @IDAvans) - (SELECT IFNULL(SUM(Osnovica), 0) FROM AvansRacunPorezi T1 WHERE T1.IDAvans = @IDAvans AND Osnovica >0) WHERE ID = @ID"
             For mm = 0 To dtAvansi.Rows.Count - 1
                 dbkomanda.Parameters(0).Value = dtAvansi.Rows(mm)(0)
                 dbkomanda.Parameters(1).Value = dtAvansi.Rows(mm)(1)
@@ -380,11 +381,11 @@ Partial Public Class DatabaseSchemaInstaller
                 Dim lineReader As System.IO.StreamReader
                 lineReader = New StreamReader(fs)
                 Dim str As String = lineReader.ReadToEnd
+                lineReader.Close()
+                fs.Close()
 
                 dbkomanda.CommandText = str
                 dbkomanda.ExecuteNonQuery()
-                lineReader.Close()
-                fs.Close()
                 ' This line is reached only after the script succeeded. A failing script leaves
                 ' the file in place, so it is tried again on the next run.
                 File.Delete(_AppPath & "/Promijene.txt")

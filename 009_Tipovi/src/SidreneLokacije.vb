@@ -96,8 +96,8 @@ Public Class SidreneLokacijePostavke
 
         Dim element As XmlElement = doc.CreateElement("Tvrtka")
         element.SetAttribute("ID", idTvrtka.ToString(CultureInfo.InvariantCulture))
-        ' Vise is always saved as "1", so reloading sets ViseLokacija to True.
-        element.SetAttribute("Vise", "1")
+        ' Vise is saved as "1" when ViseLokacija is True, else as "0".
+        element.SetAttribute("Vise", If(ViseLokacija, "1", "0"))
         doc.DocumentElement.AppendChild(element)
 		For Each izvor In Lokacije
 			Dim l As XmlElement = doc.CreateElement("Lokacija")

@@ -24,6 +24,7 @@ Public Class SidreneCijeneOpcije
             ' enabled.
             Dim vrijednost As Byte = CByte(If(value, 1, 0))
             If _aktivno <> vrijednost Then
+                If IsExecuted Then Throw New InvalidOperationException("Opcije izvršenog sidrenja nije moguće mijenjati.")
                 _aktivno = vrijednost
                 RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(NameOf(TvrtkaSidrenaCijena)))
             End If

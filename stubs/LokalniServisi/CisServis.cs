@@ -106,7 +106,7 @@ namespace LokalniServisi
                     return null;
                 case "PrijaviRadnoVrijemeZaPoslovnice":
                     foreach (XmlNode p in poruka.SelectNodes("f:PoslovniProstori/f:Poslovnica", ns))
-                        Prijavi(oib, p.SelectSingleNode("f:OznPosPr", ns)?.InnerText, p.SelectNodes("f:Redovno|f:RadnoVrijeme/f:Iznimke", ns));
+                        Prijavi(oib, p.SelectSingleNode("f:OznPosPr", ns)?.InnerText, p.SelectNodes("f:RadnoVrijeme/*", ns));
                     return null;
                 case "ObrisiRadnoVrijeme":
                     var datumi = new HashSet<string>(poruka.SelectNodes("f:PoslovniProstor/f:BrisanjeRadnogVremena/*/*", ns)

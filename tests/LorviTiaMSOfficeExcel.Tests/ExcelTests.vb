@@ -38,6 +38,7 @@ Public Class ExcelTests
                 Assert.Equal("0..0,0..1", Bounds(row))
                 Assert.Equal("b", row(0, 0))
                 Assert.Equal(2.0, row(0, 1))
+                Assert.Equal("0..0,0..1", Bounds(ws.GetRange("A2:B2").Value2))
 
                 Dim column As Array = ws.GetRange("B1", "B3").Value
                 Assert.Equal("0..2,0..0", Bounds(column))

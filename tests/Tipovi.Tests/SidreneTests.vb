@@ -14,6 +14,7 @@ Public Class SidreneTests
         Assert.Equal(4, izvrsene.ID)
         izvrsene.SidreneOznakaObjekta = "P1"
         Assert.Throws(Of InvalidOperationException)(Sub() izvrsene.SidreneOznakaObjekta = "P2")
+        Assert.Throws(Of InvalidOperationException)(Sub() izvrsene.TvrtkaSidrenaCijena = True)
         Assert.Equal(Date.Today, New SidreneCijeneOpcije(xml).SidreneReferentniDatum)
         Assert.Throws(Of InvalidOperationException)(Function() New SidreneCijeneOpcije("<root />"))
     End Sub
@@ -26,7 +27,7 @@ Public Class SidreneTests
         Dim xml = postavke.SpremiXml("<Lokacije><Tvrtka ID=""1"" Vise=""1"" /></Lokacije>", 2)
 
         Dim ucitane = SidreneLokacijePostavke.Ucitaj(xml, 2)
-        Assert.True(ucitane.ViseLokacija)
+        Assert.False(ucitane.ViseLokacija)
         Assert.Equal(2, ucitane.IzvozniProfili(Nothing).Count)
         Assert.Equal("Cjenik_Prodavaonica_Ilica 1_P1_42_20261117_080000.csv", ucitane.Lokacije(0).NazivDatoteke(42, #11/17/2026 8:00#, "csv"))
         Assert.Equal("Kiosk_Kiosk_Trg 2_3_K1_1_20261117_080000.xml", ucitane.Lokacije(1).NazivDatoteke(1, #11/17/2026 8:00#, "xml"))

@@ -62,6 +62,15 @@ Public Class UpdateBazeTests
         Assert.True(Broj(baza, "SELECT COUNT(*) FROM sqlite_master WHERE type = 'index' AND sql IS NOT NULL") >= 111)
         Assert.Equal(1L, Broj(baza, "SELECT COUNT(*) FROM Porezi WHERE Naziv = 'PDV 25%'"))
         Assert.Equal(1433L, Broj(baza, "SELECT MAX(Verzija) FROM Verzije"))
+        ' The stock log shows a component of a wholesale invoice, a retail invoice and a retail
+        ' delivery note under that document's own kind.
+        Izvrsi(baza, "INSERT INTO Fakture (ID, Datum, Broj, storno) VALUES (1, '2025-01-02', 1, 0); INSERT INTO FakturaArtikli (ID, IDFaktura, IDArtikal, Kolicina, artikal) VALUES (1, 1, 5, 2, 1); " &
+            "INSERT INTO FakturaNormativ (IDFakturaArtikli, IDFaktura, IDArtikal, Kolicina, Artikal, rbr) VALUES (1, 1, 6, 3, 1, 1); " &
+            "INSERT INTO FaktureMalo (ID, Datum, Broj, storno) VALUES (1, '2025-01-02', 1, 0); INSERT INTO FakturaArtikliMalo (ID, IDFaktura, IDArtikal, Kolicina, artikal) VALUES (1, 1, 5, 2, 1); " &
+            "INSERT INTO FakturaMaloNormativ (IDFakturaArtikli, IDFaktura, IDArtikal, Kolicina, Artikal, rbr) VALUES (1, 1, 6, 3, 1, 1); " &
+            "INSERT INTO DostavniceMalo (ID, Datum, Broj, storno) VALUES (1, '2025-01-02', 1, 0); INSERT INTO DostavnicaMaloArtikli (ID, IDDostavnica, IDArtikal, Kolicina, artikal) VALUES (1, 1, 5, 2, 1); " &
+            "INSERT INTO DostavnicaMaloNormativ (IDDostavnicaArtikli, IDDostavnica, IDArtikal, Kolicina, Artikal, rbr) VALUES (1, 1, 6, 3, 1, 1)")
+        Assert.Equal("1,2,4", Upit(baza, "SELECT group_concat(VrstaDokumenta) FROM (SELECT VrstaDokumenta FROM ArtikalDnevnikNovi WHERE IDArtikal = 6 ORDER BY 1)"))
 
         Dim jezici As String = Path.Combine(sub_, "Jezici.sqlite")
         Assert.Equal(17L, Broj(jezici, "SELECT GID FROM Jezici WHERE Naziv = 'Hrvatski'"))
@@ -83,14 +92,17 @@ Public Class UpdateBazeTests
         Dim baza As String = Path.Combine(folder, "Baza.db")
         Dim objekti As Long = Broj(baza, "SELECT COUNT(*) FROM sqlite_master")
         ' An older database: one table, one column, one view and the last version missing, an
-        ' advance with a negative base, and a one-time script beside it.
+        ' advance with a negative base, one with only a negative base, and a one-time script
+        ' beside it.
         Izvrsi(baza, "DROP TABLE SidreneCijene; ALTER TABLE Partneri DROP COLUMN IsCompany; " &
             "INSERT INTO EPlatiPayments (VrstaDokument, IDDokument, IDZiro, merERPPaymentId, DEBTAccount, CREDAccount, CREDName, transactionStatus, merPaymentId, merChangeTime, paymentAmount, paymentCurrency) VALUES (0, 0, 0, '', '', '', '', '', '', '2024-01-01', 1, 'EUR'); " &
             "ALTER TABLE EPlatiPayments DROP COLUMN Datum; ALTER TABLE EPlatiPayments DROP COLUMN IsBulk; " &
             "DROP VIEW UslugaDnevnik; CREATE VIEW UslugaDnevnik AS SELECT 1; UPDATE Verzije SET Verzija = 1400; " &
             "INSERT INTO Partneri (ID, Naziv) VALUES (7, 'Stari partner'); " &
             "INSERT INTO AvansRacun (ID, IDPonuda, Datum, Broj, Ukupno, Porez, Sveukupno, IDNacPlac) VALUES (1, 0, '2024-01-01', 1, 100, 25, 125, 0); " &
-            "INSERT INTO AvansRacunPorezi (IDAvans, IDPorez, Stopa, Osnovica, Iznos) VALUES (1, 1, 25, 60, 15), (1, 1, 25, 30, 7.5), (1, 1, 25, -5, 0)")
+            "INSERT INTO AvansRacunPorezi (IDAvans, IDPorez, Stopa, Osnovica, Iznos) VALUES (1, 1, 25, 60, 15), (1, 1, 25, 30, 7.5), (1, 1, 25, -5, 0); " &
+            "INSERT INTO AvansRacun (ID, IDPonuda, Datum, Broj, Ukupno, Porez, Sveukupno, IDNacPlac) VALUES (2, 0, '2024-01-01', 2, 50, 0, 50, 0); " &
+            "INSERT INTO AvansRacunPorezi (IDAvans, IDPorez, Stopa, Osnovica, Iznos) VALUES (2, 1, 0, -5, 0)")
         File.WriteAllText(Path.Combine(folder, "Promijene.txt"), "UPDATE Partneri SET Naziv = 'Promijenjen' WHERE ID = 7")
 
         installer = New DatabaseSchemaInstaller(0, folder)
@@ -103,6 +115,7 @@ Public Class UpdateBazeTests
         Assert.Equal("Promijenjen", Upit(baza, "SELECT Naziv FROM Partneri WHERE ID = 7"))
         Assert.False(File.Exists(Path.Combine(folder, "Promijene.txt")))
         Assert.Equal(10L, Broj(baza, "SELECT Osnovica FROM AvansRacunPorezi WHERE Stopa = 25 AND Iznos = 0"))
+        Assert.Equal(50L, Broj(baza, "SELECT Osnovica FROM AvansRacunPorezi WHERE IDAvans = 2"))
         Assert.Equal("1400,1433", Upit(baza, "SELECT group_concat(Verzija) FROM (SELECT Verzija FROM Verzije ORDER BY Verzija)"))
         Assert.Equal(2L, Broj(baza, "SELECT COUNT(*) FROM Mjere"))
 

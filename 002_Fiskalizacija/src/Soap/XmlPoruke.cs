@@ -197,7 +197,7 @@ namespace Fiskalizacija.Soap
                 XmlElement element = Element(prostori, "Poslovnica");
                 Tekst(element, "OznPosPr", prostor.OznPosPr);
                 if (prostor.Redovno != null)
-                    DodajRedovno(element, prostor.Redovno);
+                    DodajRedovno(Element(element, "RadnoVrijeme"), prostor.Redovno);
                 else
                     DodajIznimku(Element(element, "RadnoVrijeme"), prostor.Iznimka);
             }
