@@ -2911,7 +2911,7 @@ Public Class ERacuni
                     End If
             Catch ex As Exception
                 DijagnostikaERacuna.Greska(ex)
-                    DijagnostikaERacuna.Izvrsi("ERacuni.DodajRedakRacun.db.Rollback", Sub() transaction.Rollback(), "")
+                    If transaction IsNot Nothing Then DijagnostikaERacuna.Izvrsi("ERacuni.DodajRedakRacun.db.Rollback", Sub() transaction.Rollback(), "")
                     MsgBox(ex.Message)
                     Return False
             Finally

@@ -97,10 +97,12 @@ Public Class MerTppApi
         ' characters but 4 bytes, so a character count would cut off the end of the JSON. Failures
         ' while opening or writing this stream happen before the Try, so they reach the caller as
         ' exceptions.
-        HTTPReq.GetRequestStream().Write(
-            Encoding.UTF8.GetBytes(payload),
-            0,
-            Encoding.UTF8.GetBytes(payload).Count())
+        Using requestStream As Stream = HTTPReq.GetRequestStream()
+            requestStream.Write(
+                Encoding.UTF8.GetBytes(payload),
+                0,
+                Encoding.UTF8.GetBytes(payload).Count())
+        End Using
         Dim HTTPresp As HttpWebResponse = Nothing
 
         Try
@@ -170,10 +172,12 @@ Public Class MerTppApi
         HTTPReq.ContentType = "application/json"
         HTTPReq.Headers.Add("X-Request-ID", Guid.NewGuid().ToString())
 
-        HTTPReq.GetRequestStream().Write(
-            Encoding.UTF8.GetBytes(payload),
-            0,
-            Encoding.UTF8.GetBytes(payload).Count())
+        Using requestStream As Stream = HTTPReq.GetRequestStream()
+            requestStream.Write(
+                Encoding.UTF8.GetBytes(payload),
+                0,
+                Encoding.UTF8.GetBytes(payload).Count())
+        End Using
         Dim HTTPresp As HttpWebResponse = Nothing
 
         Try
@@ -240,10 +244,12 @@ Public Class MerTppApi
         HTTPReq.ContentType = "application/json"
         HTTPReq.Headers.Add("X-Request-ID", Guid.NewGuid().ToString())
 
-        HTTPReq.GetRequestStream().Write(
-            Encoding.UTF8.GetBytes(payload),
-            0,
-            Encoding.UTF8.GetBytes(payload).Count())
+        Using requestStream As Stream = HTTPReq.GetRequestStream()
+            requestStream.Write(
+                Encoding.UTF8.GetBytes(payload),
+                0,
+                Encoding.UTF8.GetBytes(payload).Count())
+        End Using
         Dim HTTPresp As HttpWebResponse = Nothing
 
         Try
@@ -307,10 +313,12 @@ Public Class MerTppApi
         HTTPReq.ContentType = "application/json"
         HTTPReq.Headers.Add("X-Request-ID", Guid.NewGuid().ToString())
 
-        HTTPReq.GetRequestStream().Write(
-            Encoding.UTF8.GetBytes(payload),
-            0,
-            Encoding.UTF8.GetBytes(payload).Count())
+        Using requestStream As Stream = HTTPReq.GetRequestStream()
+            requestStream.Write(
+                Encoding.UTF8.GetBytes(payload),
+                0,
+                Encoding.UTF8.GetBytes(payload).Count())
+        End Using
 
         Dim HTTPresp As HttpWebResponse = Nothing
 
@@ -369,10 +377,12 @@ Public Class MerTppApi
         HTTPReq.ContentType = "application/json"
         HTTPReq.Headers.Add("X-Request-ID", Guid.NewGuid().ToString())
 
-        HTTPReq.GetRequestStream().Write(
-            Encoding.UTF8.GetBytes(payload),
-            0,
-            Encoding.UTF8.GetBytes(payload).Count())
+        Using requestStream As Stream = HTTPReq.GetRequestStream()
+            requestStream.Write(
+                Encoding.UTF8.GetBytes(payload),
+                0,
+                Encoding.UTF8.GetBytes(payload).Count())
+        End Using
         Dim HTTPresp As HttpWebResponse = Nothing
 
         Try
@@ -440,10 +450,12 @@ Public Class MerTppApi
         HTTPReq.ContentType = "application/json"
         HTTPReq.Headers.Add("X-Request-ID", Guid.NewGuid().ToString())
 
-        HTTPReq.GetRequestStream().Write(
-            Encoding.UTF8.GetBytes(payload),
-            0,
-            Encoding.UTF8.GetBytes(payload).Count())
+        Using requestStream As Stream = HTTPReq.GetRequestStream()
+            requestStream.Write(
+                Encoding.UTF8.GetBytes(payload),
+                0,
+                Encoding.UTF8.GetBytes(payload).Count())
+        End Using
         Dim HTTPresp As HttpWebResponse = Nothing
 
         Try
@@ -506,10 +518,12 @@ Public Class MerTppApi
         HTTPReq.ContentType = "application/json"
         HTTPReq.Headers.Add("X-Request-ID", Guid.NewGuid().ToString())
 
-        HTTPReq.GetRequestStream().Write(
-            Encoding.UTF8.GetBytes(payload),
-            0,
-            Encoding.UTF8.GetBytes(payload).Count())
+        Using requestStream As Stream = HTTPReq.GetRequestStream()
+            requestStream.Write(
+                Encoding.UTF8.GetBytes(payload),
+                0,
+                Encoding.UTF8.GetBytes(payload).Count())
+        End Using
         Dim HTTPresp As HttpWebResponse = Nothing
 
         Try
@@ -579,10 +593,12 @@ Public Class MerTppApi
         HTTPReq.ContentType = "application/json"
         HTTPReq.Headers.Add("X-Request-ID", Guid.NewGuid().ToString())
 
-        HTTPReq.GetRequestStream().Write(
-            Encoding.UTF8.GetBytes(payload),
-            0,
-            Encoding.UTF8.GetBytes(payload).Count())
+        Using requestStream As Stream = HTTPReq.GetRequestStream()
+            requestStream.Write(
+                Encoding.UTF8.GetBytes(payload),
+                0,
+                Encoding.UTF8.GetBytes(payload).Count())
+        End Using
         Dim HTTPresp As HttpWebResponse = Nothing
 
         Try
@@ -650,10 +666,12 @@ Public Class MerTppApi
         HTTPReq.ContentType = "application/json"
         HTTPReq.Headers.Add("X-Request-ID", Guid.NewGuid().ToString())
 
-        HTTPReq.GetRequestStream().Write(
-            Encoding.UTF8.GetBytes(payload),
-            0,
-            Encoding.UTF8.GetBytes(payload).Count())
+        Using requestStream As Stream = HTTPReq.GetRequestStream()
+            requestStream.Write(
+                Encoding.UTF8.GetBytes(payload),
+                0,
+                Encoding.UTF8.GetBytes(payload).Count())
+        End Using
         Dim HTTPresp As HttpWebResponse = Nothing
 
         Try
@@ -703,10 +721,12 @@ Public Class MerTppApi
         HTTPReq.ContentType = "application/json"
         HTTPReq.Headers.Add("X-Request-ID", Guid.NewGuid().ToString())
 
-        HTTPReq.GetRequestStream().Write(
-            Encoding.UTF8.GetBytes(payload),
-            0,
-            Encoding.UTF8.GetBytes(payload).Count())
+        Using requestStream As Stream = HTTPReq.GetRequestStream()
+            requestStream.Write(
+                Encoding.UTF8.GetBytes(payload),
+                0,
+                Encoding.UTF8.GetBytes(payload).Count())
+        End Using
         Dim HTTPresp As HttpWebResponse = Nothing
 
         Try

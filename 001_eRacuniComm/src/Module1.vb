@@ -36,7 +36,7 @@ Public Module Module1
             _TablicaTaxType.Rows.Add({"S", "HR:PDV5", "VAT", "Standard rated", "PDV 5%"})
             _TablicaTaxType.Rows.Add({"Z", "HR:Z", "VAT", "Zero rated", "Nulta stopa PDV-a"})
             _TablicaTaxType.Rows.Add({"AE", "HR:AE", "VAT", "Zero rated", "Prijenos porezne obveze"})
-            _TablicaTaxType.Rows.Add({"E", "HR:E", "VAT", "ZeroRated", "Drugi razlozi oslobađanja PDV"})
+            _TablicaTaxType.Rows.Add({"E", "HR:E", "VAT", "Zero rated", "Drugi razlozi oslobađanja PDV"})
             _TablicaTaxType.Rows.Add({"O", "HR:O", "VAT", "Zero rated", "Ne podliježe PDV-u"})
         End If
         Return _TablicaTaxType

@@ -89,7 +89,7 @@ namespace Jezici
                         }
                 }
 
-                SQLiteCommand cmdCommand = new SQLiteCommand(sSQL, dbBrojevi);
+                using SQLiteCommand cmdCommand = new SQLiteCommand(sSQL, dbBrojevi);
                 // Broj and the language id are passed as parameters. Only the column name is
                 // spliced into the text, and it always comes from the fixed choices above.
                 cmdCommand.Parameters.AddWithValue("@Broj", Broj);

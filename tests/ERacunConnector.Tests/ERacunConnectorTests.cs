@@ -71,7 +71,7 @@ namespace ERacunConnector.Tests
             Assert.Equal("1", poslan.ElectronicId);
             Assert.Equal("1-P1-1", status.InvoiceNumber);
             Assert.Equal("Poslan", status.ProviderMessage);
-            Assert.Equal(poslan.UnifiedStatusCode.ToString(), status.ProviderStatusCode);
+            Assert.Equal(p == ProviderType.MojERacun ? "30" : "1", status.ProviderStatusCode);
         }
 
         [Theory]

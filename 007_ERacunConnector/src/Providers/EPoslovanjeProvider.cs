@@ -216,7 +216,7 @@ namespace ERacunConnector.Providers
         /// </summary>
         public async Task<string> PingAsync(CancellationToken cancellationToken = default(CancellationToken))
         {
-            var response = await _httpClient.GetAsync("api/v2/ping", cancellationToken).ConfigureAwait(false);
+            using var response = await _httpClient.GetAsync("api/v2/ping", cancellationToken).ConfigureAwait(false);
             var responseJson = await ReadResponseContentAsync(response).ConfigureAwait(false);
             PingResponse ping;
             try
@@ -268,7 +268,7 @@ namespace ERacunConnector.Providers
         {
             var path = BuildIncomingDocumentsPath(since);
 
-            var response = await _httpClient.GetAsync(path, cancellationToken).ConfigureAwait(false);
+            using var response = await _httpClient.GetAsync(path, cancellationToken).ConfigureAwait(false);
             var responseJson = await ReadResponseContentAsync(response).ConfigureAwait(false);
             var documentList = Deserialize<List<DocumentStatusResponse>>(responseJson) ?? new List<DocumentStatusResponse>();
 
@@ -280,7 +280,7 @@ namespace ERacunConnector.Providers
                     continue;
                 }
 
-                var documentResponse = await _httpClient
+                using var documentResponse = await _httpClient
                     .GetAsync($"api/v2/document/get/{document.Id}", cancellationToken)
                     .ConfigureAwait(false);
 
@@ -311,7 +311,7 @@ namespace ERacunConnector.Providers
         /// </summary>
         private async Task<IReadOnlyList<IncomingInvoiceInfo>> QueryIncomingInvoicesInternalAsync(DateTime? since, CancellationToken cancellationToken)
         {
-            var response = await _httpClient
+            using var response = await _httpClient
                 .GetAsync(BuildIncomingDocumentsPath(since), cancellationToken)
                 .ConfigureAwait(false);
 
@@ -346,7 +346,7 @@ namespace ERacunConnector.Providers
         /// </summary>
         private async Task<IReadOnlyList<ReceivedInvoice>> ReceiveInvoiceInternalAsync(int documentId, CancellationToken cancellationToken)
         {
-            var statusResponse = await _httpClient
+            using var statusResponse = await _httpClient
                 .GetAsync($"api/v2/document/status/{documentId}", cancellationToken)
                 .ConfigureAwait(false);
             var statusJson = await ReadResponseContentAsync(statusResponse).ConfigureAwait(false);
@@ -356,7 +356,7 @@ namespace ERacunConnector.Providers
                 return new List<ReceivedInvoice>();
             }
 
-            var documentResponse = await _httpClient
+            using var documentResponse = await _httpClient
                 .GetAsync($"api/v2/document/get/{documentId}", cancellationToken)
                 .ConfigureAwait(false);
             var documentJson = await ReadResponseContentAsync(documentResponse).ConfigureAwait(false);
@@ -390,7 +390,7 @@ namespace ERacunConnector.Providers
                 throw new ArgumentException("Provider invoice id must be a numeric document id value.", nameof(providerInvoiceId));
             }
 
-            var response = await _httpClient
+            using var response = await _httpClient
                 .GetAsync($"api/v2/document/status/{documentId}", cancellationToken)
                 .ConfigureAwait(false);
             var responseJson = await ReadResponseContentAsync(response).ConfigureAwait(false);
@@ -409,12 +409,11 @@ namespace ERacunConnector.Providers
             }
 
             var status = MapStatus(document.Status);
-            var unifiedCode = InvoiceStatusMapper.ToUnifiedStatusCode(status);
             return new InvoiceStatusResult
             {
                 InvoiceNumber = document.DocumentId ?? string.Empty,
                 Status = status,
-                ProviderStatusCode = unifiedCode?.ToString(CultureInfo.InvariantCulture),
+                ProviderStatusCode = document.Status.ToString(CultureInfo.InvariantCulture),
                 ProviderMessage = document.StatusHistory != null && document.StatusHistory.Count > 0
                     ? document.StatusHistory[0].StatusText
                     : null,

@@ -168,7 +168,7 @@ namespace ERacunConnector.Providers
 
         public async Task<string> PingAsync(CancellationToken cancellationToken = default(CancellationToken))
         {
-            var response = await _httpClient.GetAsync("apis/v2/Ping/", cancellationToken).ConfigureAwait(false);
+            using var response = await _httpClient.GetAsync("apis/v2/Ping/", cancellationToken).ConfigureAwait(false);
             var content = await ReadResponseContentAsync(response).ConfigureAwait(false);
             PingResponse pingResponse;
             try
@@ -529,7 +529,7 @@ namespace ERacunConnector.Providers
             {
                 InvoiceNumber = queryResponse.DocumentNr ?? string.Empty,
                 Status = mappedStatus,
-                ProviderStatusCode = InvoiceStatusMapper.ToUnifiedStatusCode(mappedStatus)?.ToString(CultureInfo.InvariantCulture),
+                ProviderStatusCode = queryResponse.StatusId.HasValue ? queryResponse.StatusId.Value.ToString(CultureInfo.InvariantCulture) : null,
                 ProviderMessage = queryResponse.StatusName,
                 StatusTimestamp = ParseDate(queryResponse.Updated) ?? ParseDate(queryResponse.Delivered)
             };
