@@ -1358,17 +1358,17 @@ Public Class ERacuni
             _UkupnoPreuzetoDokumenata = 0
             Try
                 Dim eRacunCon As ERacunConnector.ERacunConnector = KreirajConnectorZaTrenutnogProvidera()
-                Dim foo As IReadOnlyList(Of ERacunConnector.Models.ReceivedInvoice)
+                Dim primljeniRacuni As IReadOnlyList(Of ERacunConnector.Models.ReceivedInvoice)
                 If String.IsNullOrWhiteSpace(ElectronicId) Then
                     ' GetAwaiter.GetResult blocks until the call finishes and rethrows the task's
                     ' own exception rather than an AggregateException.
-                    foo = DijagnostikaERacuna.Izmjeri(Of IReadOnlyList(Of ERacunConnector.Models.ReceivedInvoice))("ERacuni.PreuzmiDokumente.http", Function() eRacunCon.ReceiveInvoicesAsync(_PreuzimanjeOd, New Threading.CancellationToken()).GetAwaiter.GetResult, "")
+                    primljeniRacuni = DijagnostikaERacuna.Izmjeri(Of IReadOnlyList(Of ERacunConnector.Models.ReceivedInvoice))("ERacuni.PreuzmiDokumente.http", Function() eRacunCon.ReceiveInvoicesAsync(_PreuzimanjeOd, New Threading.CancellationToken()).GetAwaiter.GetResult, "")
                 Else
-                    foo = DijagnostikaERacuna.Izmjeri(Of IReadOnlyList(Of ERacunConnector.Models.ReceivedInvoice))("ERacuni.PreuzmiDokumente.http", Function() eRacunCon.ReceiveInvoiceAsync(ElectronicId, New Threading.CancellationToken()).GetAwaiter.GetResult, "")
+                    primljeniRacuni = DijagnostikaERacuna.Izmjeri(Of IReadOnlyList(Of ERacunConnector.Models.ReceivedInvoice))("ERacuni.PreuzmiDokumente.http", Function() eRacunCon.ReceiveInvoiceAsync(ElectronicId, New Threading.CancellationToken()).GetAwaiter.GetResult, "")
                 End If
 
-                If foo Is Nothing Then Return 1
-                For Each item In foo
+                If primljeniRacuni Is Nothing Then Return 1
+                For Each item In primljeniRacuni
                     ' A failure on one document shows a message and moves on to the next.
                     ' Documents without a payload or an ID are skipped silently.
                     Try
@@ -1986,18 +1986,18 @@ Public Class ERacuni
         End If
         If _eanArtikla.Length > 0 Then
             redakArtikal("Sifra") = _eanArtikla
-            Dim foo = kGlavna.SifrarnikArtikli.Select("Sifra ='" & _eanArtikla.Replace("'", "''") & "'")
+            Dim redoviArtikla = kGlavna.SifrarnikArtikli.Select("Sifra ='" & _eanArtikla.Replace("'", "''") & "'")
             ' Article master data is copied only when exactly one article has this Sifra.
             ' Otherwise ID_Artikla gets 0, the default of _idArtikla.
-            If foo.Length = 1 Then
-                _idArtikla = CInt(foo(0)("ID"))
+            If redoviArtikla.Length = 1 Then
+                _idArtikla = CInt(redoviArtikla(0)("ID"))
                 redakArtikal("ID_Artikla") = _idArtikla
-                redakArtikal("Mjera") = foo(0)("IDMjera")
-                redakArtikal("Grupa") = foo(0)("IDGrupa")
-                redakArtikal("TBP") = foo(0)("IDPorez")
-                redakArtikal("IDSkladiste") = foo(0)("IDSkladiste")
-                redakArtikal("Cijena") = foo(0)("Cijena")
-                redakArtikal("MaloprodajnaCijena") = foo(0)("MaloprodajnaCijena")
+                redakArtikal("Mjera") = redoviArtikla(0)("IDMjera")
+                redakArtikal("Grupa") = redoviArtikla(0)("IDGrupa")
+                redakArtikal("TBP") = redoviArtikla(0)("IDPorez")
+                redakArtikal("IDSkladiste") = redoviArtikla(0)("IDSkladiste")
+                redakArtikal("Cijena") = redoviArtikla(0)("Cijena")
+                redakArtikal("MaloprodajnaCijena") = redoviArtikla(0)("MaloprodajnaCijena")
             Else
                 redakArtikal("ID_Artikla") = _idArtikla
             End If
@@ -2016,9 +2016,9 @@ Public Class ERacuni
         If redakArtikal("Mjera").ToString.Length = 0 Then
             _jedMjere = xmlLineNode("cbc:InvoicedQuantity").Attributes("unitCode")?.InnerText
             If _jedMjere.Length > 0 Then
-                Dim foo = kGlavna.TablaMjere.Select("XMLOznaka = '" & _jedMjere & "'")
-                If foo.Length > 0 Then
-                    redakArtikal("Mjera") = foo(0)("ID")
+                Dim redoviMjera = kGlavna.TablaMjere.Select("XMLOznaka = '" & _jedMjere & "'")
+                If redoviMjera.Length > 0 Then
+                    redakArtikal("Mjera") = redoviMjera(0)("ID")
                 End If
             End If
         End If
@@ -2104,9 +2104,9 @@ Public Class ERacuni
             ' Both the code and the total rate must match exactly one row. No match or several
             ' matches lead to a new tax row below. Without cbc:Percent, the lookup and the new row
             ' both use rate 0.
-            Dim foo = kGlavna.TablaPorezi.Select("XMLOznaka = '" & xmlTaxCategory("cbc:ID").InnerText & "' AND StopaUkupno = " & _porezStopa.ToString(Globalization.CultureInfo.InvariantCulture.NumberFormat))
-            If foo.Length = 1 Then
-                redakArtikal("TBPNabava") = foo(0)("ID")
+            Dim redoviPoreza = kGlavna.TablaPorezi.Select("XMLOznaka = '" & xmlTaxCategory("cbc:ID").InnerText & "' AND StopaUkupno = " & _porezStopa.ToString(Globalization.CultureInfo.InvariantCulture.NumberFormat))
+            If redoviPoreza.Length = 1 Then
+                redakArtikal("TBPNabava") = redoviPoreza(0)("ID")
         Else
                 kGlavna.Popunjavam = False
                 Dim nazivPoreza As String = xmlTaxCategory("cbc:Name")?.InnerText
@@ -2757,7 +2757,7 @@ Public Class ERacuni
                 Dim _strSQL As String = "DELETE FROM ERacuni WHERE ElectronicID = @ElectronicID"
                 Dim sqlCmd = New SQLiteCommand(_strSQL, db_connection)
                 sqlCmd.Parameters.AddWithValue("@ElectronicID", redak("ElectronicID").ToString)
-                Dim foo = sqlCmd.ExecuteNonQuery
+                sqlCmd.ExecuteNonQuery()
 
             Catch ex As Exception
                 MsgBox(ex.Message)
