@@ -1782,27 +1782,27 @@ Public Class ERacuni
 
             ' The container is chosen by searching the inner XML text. When neither name occurs,
             ' the message is shown and the lookups below throw into the empty Catch.
-            Dim _str1 = "GeneralDocument"
-            If Not xmlNode.InnerXml.Contains(_str1) Then
-                _str1 = "ResponseDocument"
-                If Not xmlNode.InnerXml.Contains(_str1) Then MsgBox("Nova vrsta")
+            Dim nazivDokumenta = "GeneralDocument"
+            If Not xmlNode.InnerXml.Contains(nazivDokumenta) Then
+                nazivDokumenta = "ResponseDocument"
+                If Not xmlNode.InnerXml.Contains(nazivDokumenta) Then MsgBox("Nova vrsta")
             End If
             _redakZapis("IDDokument") = -1
             _redakZapis("VrstaDokumenta") = -2
             _redakZapis("StatusDokumenta") = 40
             _redakZapis("DatumObrade") = Now()
             _redakZapis("ElectronicID") = xmlNode("Receipt")("ElectronicID").InnerText
-            _redakZapis("NAZIV_SENDER") = xmlNode(_str1).FirstChild.FirstChild("cac:SenderParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
+            _redakZapis("NAZIV_SENDER") = xmlNode(nazivDokumenta).FirstChild.FirstChild("cac:SenderParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
             _redakZapis("OIB_SENDER") = xmlNode("Header")("Sender")("cbc:CompanyID").InnerText
             _redakZapis("MAIL_SENDER") = xmlNode("Header")("Sender")("cbc:ElectronicMail").InnerText
 
-            _redakZapis("NAZIV_PRIMATELJ") = xmlNode(_str1).FirstChild.FirstChild("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
-            _redakZapis("OIB_PRIMATELJ") = xmlNode(_str1).FirstChild.FirstChild("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:CompanyID").InnerText
+            _redakZapis("NAZIV_PRIMATELJ") = xmlNode(nazivDokumenta).FirstChild.FirstChild("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
+            _redakZapis("OIB_PRIMATELJ") = xmlNode(nazivDokumenta).FirstChild.FirstChild("cac:ReceiverParty")("cac:PartyLegalEntity")("cbc:CompanyID").InnerText
             _redakZapis("MAIL_PRIMATELJ") = xmlNode("Header")("Recipient")("cbc:ElectronicMail").InnerText
 
             _redakZapis("BROJ_RACUNA") = xmlNode("Header")("DocumentWorkflow")("DocumentID").InnerText
-            _redakZapis("DATUM_RACUNA") = xmlNode(_str1).FirstChild.FirstChild("cbc:IssueDate").InnerText
-            _redakZapis("VRIJEME_RACUNA") = xmlNode(_str1).FirstChild.FirstChild("cbc:IssueTime").InnerText
+            _redakZapis("DATUM_RACUNA") = xmlNode(nazivDokumenta).FirstChild.FirstChild("cbc:IssueDate").InnerText
+            _redakZapis("VRIJEME_RACUNA") = xmlNode(nazivDokumenta).FirstChild.FirstChild("cbc:IssueTime").InnerText
 
             Dim putanjaFolder As String = DajPutanjuDokumenta(_redakZapis("ElectronicID").ToString)
             If Directory.Exists(putanjaFolder) Then
@@ -1811,8 +1811,8 @@ Public Class ERacuni
             Directory.CreateDirectory(putanjaFolder)
             ' FILE_NAME first holds the full path for writing, and is cut down to the bare file
             ' name once the file exists.
-            _redakZapis("FILE_NAME") = putanjaFolder & "/" & xmlNode(_str1).FirstChild.FirstChild("cac:Attachment").FirstChild.Attributes.GetNamedItem("filename").InnerText.Replace("/", "_").Replace("\", "_").Replace(":", "_").Replace("""", "_").Replace("|", "_").Replace("?", "_").Replace("*", "_")
-            If NapraviDatoteku(xmlNode(_str1).FirstChild.FirstChild("cac:Attachment").FirstChild.InnerText, _redakZapis("FILE_NAME").ToString) = True Then
+            _redakZapis("FILE_NAME") = putanjaFolder & "/" & xmlNode(nazivDokumenta).FirstChild.FirstChild("cac:Attachment").FirstChild.Attributes.GetNamedItem("filename").InnerText.Replace("/", "_").Replace("\", "_").Replace(":", "_").Replace("""", "_").Replace("|", "_").Replace("?", "_").Replace("*", "_")
+            If NapraviDatoteku(xmlNode(nazivDokumenta).FirstChild.FirstChild("cac:Attachment").FirstChild.InnerText, _redakZapis("FILE_NAME").ToString) = True Then
                 _redakZapis("FILE_NAME") = Path.GetFileName(_redakZapis("FILE_NAME").ToString)
 
                 If DodajRedakRacun(_redakZapis) = True Then
@@ -2184,7 +2184,7 @@ Public Class ERacuni
         _nsmgr.AddNamespace("ext", "urn:oasis:names:specification:ubl:schema:xsd:CommonExtensionComponents-2")
         _nsmgr.AddNamespace("hrextac", "urn:mfin.gov.hr:schema:xsd:HRExtensionAggregateComponents-1")
 
-        Dim str1 As String = inElectronicId
+        Dim electronicId As String = inElectronicId
         Dim xmlDoc1 As New XmlDocument
         xmlDoc1.LoadXml("<Root>" &
                       "  <OutgoingInvoice>" &
@@ -2202,12 +2202,12 @@ Public Class ERacuni
         root1.ParentNode.ReplaceChild(newInvoice, root1)
 
         Dim idPartner As Integer = DodajUlazniRacunDodajPartnera(xmlDoc1.DocumentElement)
-        If String.IsNullOrEmpty(str1) Then
+        If String.IsNullOrEmpty(electronicId) Then
             ' Without an ElectronicID, the key is the sender OIB followed by the invoice number,
             ' with no hashing. OIB "11111111111" and number "7-1-1" give "111111111117-1-1". This
             ' key differs from the 12-character keys built by CompressElectronicId for the
             ' register.
-            str1 = DajOIBPosiljatelj(xmlDoc1.DocumentElement, Nothing) & DajBrojRacuna(xmlDoc1.DocumentElement, Nothing)
+            electronicId = DajOIBPosiljatelj(xmlDoc1.DocumentElement, Nothing) & DajBrojRacuna(xmlDoc1.DocumentElement, Nothing)
         End If
         Dim eDatum As String = String.Empty
         Dim eVrijeme As String = String.Empty
@@ -2258,7 +2258,7 @@ Public Class ERacuni
             .PozivNaBroj = If(String.IsNullOrEmpty(ePoziv), DajPozivNaBroj(xmlDoc1.DocumentElement), ePoziv),
             .PartnerID = idPartner,
             .BrojDobavljaca = SupplierInvoiceID,
-            .ElectronicID = str1,
+            .ElectronicID = electronicId,
             .Mjenjam = True
             }
 
@@ -2349,33 +2349,33 @@ Public Class ERacuni
     ''' is written.
     ''' </summary>
     Public Function ObradiOutgoingInvoicesData(ByVal xmlNode As XmlNode) As Boolean
-        Dim str1 As String
+        Dim electronicId As String
 
-        str1 = xmlNode("OutgoingInvoice")("ElectronicID")?.InnerText
+        electronicId = xmlNode("OutgoingInvoice")("ElectronicID")?.InnerText
         xmlNodeAtt = xmlNode("OutgoingInvoice")("AttachedDocumentEnvelope")("AttachedDocument")
-        If String.IsNullOrEmpty(str1) Then
-            str1 = DajOIBPosiljatelj(xmlNode, xmlNodeAtt) & DajBrojRacuna(xmlNode, xmlNodeAtt) & DajDatumRacuna(xmlNode, xmlNodeAtt)
+        If String.IsNullOrEmpty(electronicId) Then
+            electronicId = DajOIBPosiljatelj(xmlNode, xmlNodeAtt) & DajBrojRacuna(xmlNode, xmlNodeAtt) & DajDatumRacuna(xmlNode, xmlNodeAtt)
         End If
         ' This exception is not caught here and stops ObradiPreuzimanjeDokumenata.
-        If str1.Length = 0 Then Throw New Exception("Dokument nije u ispravnom formatu !!!")
+        If electronicId.Length = 0 Then Throw New Exception("Dokument nije u ispravnom formatu !!!")
 
         ' A document already in the register is skipped rather than replaced.
-        If ImaElectronicId(str1) Then
+        If ImaElectronicId(electronicId) Then
             Return False
         End If
         Dim _redakZapis As DataRow = _TablicaDokumenti.NewRow
 
-        Dim _str1 = "OutgoingInvoice"
-        If Not xmlNode.InnerXml.Contains(_str1) Then
-            _str1 = "ResponseDocument"
-            If Not xmlNode.InnerXml.Contains(_str1) Then MsgBox("Nova vrsta")
+        Dim nazivDokumenta = "OutgoingInvoice"
+        If Not xmlNode.InnerXml.Contains(nazivDokumenta) Then
+            nazivDokumenta = "ResponseDocument"
+            If Not xmlNode.InnerXml.Contains(nazivDokumenta) Then MsgBox("Nova vrsta")
         End If
 
         _redakZapis("IDDokument") = -1
         _redakZapis("VrstaDokumenta") = -2
         _redakZapis("StatusDokumenta") = 40
         _redakZapis("DatumObrade") = Now()
-        _redakZapis("ElectronicID") = str1
+        _redakZapis("ElectronicID") = electronicId
         _redakZapis("NAZIV_SENDER") = DajNazivPosiljatelj(xmlNode, xmlNodeAtt)
         _redakZapis("OIB_SENDER") = DajOIBPosiljatelj(xmlNode, xmlNodeAtt)
         _redakZapis("MAIL_SENDER") = DajMailPosiljatelj(xmlNode)
