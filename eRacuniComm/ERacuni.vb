@@ -2185,8 +2185,8 @@ Public Class ERacuni
         _nsmgr.AddNamespace("hrextac", "urn:mfin.gov.hr:schema:xsd:HRExtensionAggregateComponents-1")
 
         Dim electronicId As String = inElectronicId
-        Dim xmlDoc1 As New XmlDocument
-        xmlDoc1.LoadXml("<Root>" &
+        Dim xmlOmotnica As New XmlDocument
+        xmlOmotnica.LoadXml("<Root>" &
                       "  <OutgoingInvoice>" &
                       "    <InvoiceEnvelope>" &
                       "      <Invoice></Invoice>" &
@@ -2196,18 +2196,18 @@ Public Class ERacuni
 
         ' The copied Invoice is placed at Root/OutgoingInvoice/InvoiceEnvelope/Invoice because
         ' every Daj* helper navigates from that path. This is why they are handed
-        ' xmlDoc1.DocumentElement and not invoiceElement.
-        Dim root1 As XmlElement = xmlDoc1.SelectSingleNode("/Root/OutgoingInvoice/InvoiceEnvelope/Invoice")
-        Dim newInvoice = xmlDoc1.ImportNode(invoiceElement, True)
-        root1.ParentNode.ReplaceChild(newInvoice, root1)
+        ' xmlOmotnica.DocumentElement and not invoiceElement.
+        Dim prazanInvoice As XmlElement = xmlOmotnica.SelectSingleNode("/Root/OutgoingInvoice/InvoiceEnvelope/Invoice")
+        Dim newInvoice = xmlOmotnica.ImportNode(invoiceElement, True)
+        prazanInvoice.ParentNode.ReplaceChild(newInvoice, prazanInvoice)
 
-        Dim idPartner As Integer = DodajUlazniRacunDodajPartnera(xmlDoc1.DocumentElement)
+        Dim idPartner As Integer = DodajUlazniRacunDodajPartnera(xmlOmotnica.DocumentElement)
         If String.IsNullOrEmpty(electronicId) Then
             ' Without an ElectronicID, the key is the sender OIB followed by the invoice number,
             ' with no hashing. OIB "11111111111" and number "7-1-1" give "111111111117-1-1". This
             ' key differs from the 12-character keys built by CompressElectronicId for the
             ' register.
-            electronicId = DajOIBPosiljatelj(xmlDoc1.DocumentElement, Nothing) & DajBrojRacuna(xmlDoc1.DocumentElement, Nothing)
+            electronicId = DajOIBPosiljatelj(xmlOmotnica.DocumentElement, Nothing) & DajBrojRacuna(xmlOmotnica.DocumentElement, Nothing)
         End If
         Dim eDatum As String = String.Empty
         Dim eVrijeme As String = String.Empty
@@ -2246,7 +2246,7 @@ Public Class ERacuni
         If Not SupplierInvoiceIDNode Is Nothing Then
             SupplierInvoiceID = SupplierInvoiceIDNode.InnerText
         Else
-            SupplierInvoiceID = DajBrojRacuna(xmlDoc1.DocumentElement, Nothing)
+            SupplierInvoiceID = DajBrojRacuna(xmlOmotnica.DocumentElement, Nothing)
         End If
 
         ' CDate parses the date and time with the current culture. With neither cbc:IssueDate nor
@@ -2254,8 +2254,8 @@ Public Class ERacuni
         Dim _klasaUfaktura As New NovaUFaktura With
             {
             .Datum = CDate((eDatum & " " & eVrijeme).Trim),
-            .Model = If(String.IsNullOrEmpty(eModel), DajModelPlacanja(xmlDoc1.DocumentElement), eModel),
-            .PozivNaBroj = If(String.IsNullOrEmpty(ePoziv), DajPozivNaBroj(xmlDoc1.DocumentElement), ePoziv),
+            .Model = If(String.IsNullOrEmpty(eModel), DajModelPlacanja(xmlOmotnica.DocumentElement), eModel),
+            .PozivNaBroj = If(String.IsNullOrEmpty(ePoziv), DajPozivNaBroj(xmlOmotnica.DocumentElement), ePoziv),
             .PartnerID = idPartner,
             .BrojDobavljaca = SupplierInvoiceID,
             .ElectronicID = electronicId,
@@ -2270,9 +2270,9 @@ Public Class ERacuni
         If Not nodeList Is Nothing Then
 
             For Each childNode As XmlNode In nodeList
-                Dim tstRedak As DataRow = _klasaUfaktura.TablaArtikli.NewRow
-                If PopuniRedakUlazniRacun(childNode, tstRedak) = True Then
-                    _klasaUfaktura.TablaArtikli.Rows.Add(tstRedak)
+                Dim redakArtikal As DataRow = _klasaUfaktura.TablaArtikli.NewRow
+                If PopuniRedakUlazniRacun(childNode, redakArtikal) = True Then
+                    _klasaUfaktura.TablaArtikli.Rows.Add(redakArtikal)
                 End If
             Next
         End If
@@ -2431,11 +2431,11 @@ Public Class ERacuni
                 End If
                 ' The UTF-8 declaration is prepended so the whole envelope is saved as UTF-8 next
                 ' to its attachments.
-                Dim xmlTekst1 As String = "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & xmlNode.OuterXml
+                Dim xmlTekst As String = "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & xmlNode.OuterXml
 
-                Dim xmlString1 As New XmlDocument
-                xmlString1.LoadXml(xmlTekst1)
-                xmlString1.Save(putanjaFolder & "\OutgoingInvoice.xml")
+                Dim xmlDokument As New XmlDocument
+                xmlDokument.LoadXml(xmlTekst)
+                xmlDokument.Save(putanjaFolder & "\OutgoingInvoice.xml")
 
                 If DodajRedakRacun(_redakZapis) = True Then
                     If _redakZapis("DATUM_RACUNA").ToString.Length > 0 Then
