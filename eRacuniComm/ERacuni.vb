@@ -1419,8 +1419,8 @@ Public Class ERacuni
             ' with the OuterXml of the Invoice element alone. Every later use of rawXml in this
             ' method sees that element, not the text the provider sent. This includes the file
             ' written below.
-            Dim redak_dokument = DeserializeEURacun(rawXml)
-            If (redak_dokument Is Nothing) Then
+            Dim racun = DeserializeEURacun(rawXml)
+            If (racun Is Nothing) Then
                 Return _redakZapis
             End If
 
@@ -1446,7 +1446,7 @@ Public Class ERacuni
             _redakZapis("StatusDokumenta") = 40
             _redakZapis("DatumObrade") = Now()
 
-            Dim _accountingSupplierParty = redak_dokument.AccountingSupplierParty
+            Dim _accountingSupplierParty = racun.AccountingSupplierParty
             Dim _party = _accountingSupplierParty?.Party
             Dim _partyLegalEntity = _party?.PartyLegalEntity
             Dim _contact = _party?.Contact
@@ -1461,7 +1461,7 @@ Public Class ERacuni
             _redakZapis("KolonaMail") = _redakZapis("MAIL_SENDER")
 
 
-            Dim _accountingCustomerParty = redak_dokument.AccountingCustomerParty
+            Dim _accountingCustomerParty = racun.AccountingCustomerParty
             Dim _partyCustomer = _accountingCustomerParty?.Party
             Dim _partyLegalEntityCustomer = _partyCustomer?.PartyLegalEntity
             Dim _contactCustomer = _partyCustomer?.Contact
@@ -1470,11 +1470,11 @@ Public Class ERacuni
             _redakZapis("OIB_PRIMATELJ") = DajString(_partyLegalEntityCustomer?.CompanyID)
             _redakZapis("MAIL_PRIMATELJ") = DajString(_contactCustomer?.ElectronicMail)
 
-            _redakZapis("BROJ_RACUNA") = DajString(redak_dokument.ID)
-            _redakZapis("DATUM_RACUNA") = DajString(redak_dokument.IssueDateString)
-            _redakZapis("VRIJEME_RACUNA") = DajString(redak_dokument.IssueTimeString)
+            _redakZapis("BROJ_RACUNA") = DajString(racun.ID)
+            _redakZapis("DATUM_RACUNA") = DajString(racun.IssueDateString)
+            _redakZapis("VRIJEME_RACUNA") = DajString(racun.IssueTimeString)
 
-            Dim _legalMonetaryTotal = redak_dokument.LegalMonetaryTotal
+            Dim _legalMonetaryTotal = racun.LegalMonetaryTotal
             ' When PayableAmount is missing or unparseable, 0 is stored and the currency is taken
             ' from cbc:DocumentCurrencyCode.
             If (_legalMonetaryTotal IsNot Nothing AndAlso _legalMonetaryTotal.PayableAmount IsNot Nothing) Then
@@ -1483,12 +1483,12 @@ Public Class ERacuni
 
             Else
                 _redakZapis("Iznos") = Decimal.Zero
-                _redakZapis("Valuta") = DajString(redak_dokument.DocumentCurrencyCode)
+                _redakZapis("Valuta") = DajString(racun.DocumentCurrencyCode)
             End If
 
             ' Only a true copy marks the row with 1. Otherwise the column keeps its value: DBNull
             ' for a new row, or the previous value for a row being edited.
-            If redak_dokument.CopyIndicator.HasValue AndAlso redak_dokument.CopyIndicatorValue Then
+            If racun.CopyIndicator.HasValue AndAlso racun.CopyIndicatorValue Then
                 _redakZapis("CopyIndicator") = 1
             End If
 
@@ -1497,7 +1497,7 @@ Public Class ERacuni
             ' the same ID. The number, OIB, date and time are joined, and a result longer than 12
             ' characters is reduced by CompressElectronicId.
             If String.IsNullOrWhiteSpace(electronicIdLocal) Then
-                electronicIdLocal = CompressElectronicId(DajString(redak_dokument.ID) & _redakZapis("OIB_SENDER").ToString & DajString(redak_dokument.IssueDateString) & DajString(redak_dokument.IssueTimeString))
+                electronicIdLocal = CompressElectronicId(DajString(racun.ID) & _redakZapis("OIB_SENDER").ToString & DajString(racun.IssueDateString) & DajString(racun.IssueTimeString))
             End If
             _redakZapis("ElectronicID") = electronicIdLocal
             Dim putanjaFolder As String = DajPutanjuDokumenta(electronicIdLocal)
@@ -1515,11 +1515,11 @@ Public Class ERacuni
             File.WriteAllText(Path.Combine(putanjaFolder, "Invoice.xml"), rawXml, System.Text.Encoding.UTF8)
             _redakZapis("FILE_NAME") = "Invoice.xml"
 
-            Dim bilingPrivitci = ""
-            If redak_dokument.AdditionalDocumentReference IsNot Nothing Then
-                For Each _rBill In redak_dokument.AdditionalDocumentReference
-                    If _rBill.Attachment IsNot Nothing AndAlso _rBill.Attachment.EmbeddedDocumentBinaryObject IsNot Nothing Then
-                        Dim embeddedFile = _rBill.Attachment.EmbeddedDocumentBinaryObject
+            Dim privitci = ""
+            If racun.AdditionalDocumentReference IsNot Nothing Then
+                For Each referenca In racun.AdditionalDocumentReference
+                    If referenca.Attachment IsNot Nothing AndAlso referenca.Attachment.EmbeddedDocumentBinaryObject IsNot Nothing Then
+                        Dim embeddedFile = referenca.Attachment.EmbeddedDocumentBinaryObject
                         ' Attachments with the same sanitized name overwrite each other, since no
                         ' free name is looked for here. Invalid Base64 makes FromBase64String
                         ' throw FormatException. That ends this document after the folder and
@@ -1532,14 +1532,14 @@ Public Class ERacuni
                         ' Attachment names are joined with CRLF here and in
                         ' UblCreditNoteToDataRow, but with ";" in ObradiOutgoingInvoicesData.
                         ' Anything that splits Privitci has to accept both separators.
-                        If bilingPrivitci.Length > 0 Then
-                            bilingPrivitci &= vbCrLf
+                        If privitci.Length > 0 Then
+                            privitci &= vbCrLf
                         End If
-                        bilingPrivitci &= embeddedFile.Filename
+                        privitci &= embeddedFile.Filename
                     End If
                 Next
             End If
-            _redakZapis("Privitci") = bilingPrivitci
+            _redakZapis("Privitci") = privitci
 
             ' The row is put into the table before the database insert. If DodajRedakRacun fails,
             ' the row stays in memory with no database ID and no DatumDokumenta.
@@ -2032,7 +2032,7 @@ Public Class ERacuni
         redakArtikal("RabatPosto") = 0
         redakArtikal("RabatUkupno") = 0
         redakArtikal("Ovisni") = 0
-        Dim pomIznosBezPoreza As Boolean = Decimal.TryParse(xmlLineNode("cbc:LineExtensionAmount").InnerText, Globalization.NumberStyles.AllowLeadingWhite Or Globalization.NumberStyles.AllowTrailingWhite Or Globalization.NumberStyles.AllowLeadingSign Or Globalization.NumberStyles.AllowDecimalPoint, Globalization.CultureInfo.InvariantCulture, _Osnovica_)
+        Dim iznosBezPorezaProcitan As Boolean = Decimal.TryParse(xmlLineNode("cbc:LineExtensionAmount").InnerText, Globalization.NumberStyles.AllowLeadingWhite Or Globalization.NumberStyles.AllowTrailingWhite Or Globalization.NumberStyles.AllowLeadingSign Or Globalization.NumberStyles.AllowDecimalPoint, Globalization.CultureInfo.InvariantCulture, _Osnovica_)
 
         If Not xmlLineNode("cac:AllowanceCharge") Is Nothing Then
             Dim allowanceCharge As XmlElement = xmlLineNode("cac:AllowanceCharge")
@@ -2051,7 +2051,7 @@ Public Class ERacuni
             Decimal.TryParse(allowanceCharge("cbc:Amount")?.InnerText, Globalization.NumberStyles.AllowLeadingWhite Or Globalization.NumberStyles.AllowTrailingWhite Or Globalization.NumberStyles.AllowLeadingSign Or Globalization.NumberStyles.AllowDecimalPoint, Globalization.CultureInfo.InvariantCulture, _rabatAmount)
 
             'LineExtensionAmount (BEZ RABATA)
-            If pomIznosBezPoreza = True Then
+            If iznosBezPorezaProcitan = True Then
                 ' In UBL the line amount is normally already net of line allowances. When
                 ' BaseAmount equals LineExtensionAmount, the gross amount was put there, so the
                 ' net is rebuilt. LineExtensionAmount 100, BaseAmount 100 and Amount 10 give 90.
@@ -2067,7 +2067,7 @@ Public Class ERacuni
             redakArtikal("SkontoPosto") = 0
     End If
 
-        If pomIznosBezPoreza Then
+        If iznosBezPorezaProcitan Then
             redakArtikal("Iznos") = _Osnovica_
         End If
         ' Both gross figures add the allowance back onto the net: net 90 plus allowance 10 gives
