@@ -446,12 +446,12 @@ Public Class ERacuni
         ' filters only on values above -1. ERacuniZaAzuriranje polls 10, 20 and 30, and 20 has no
         ' entry in this list.
         _TablicaStatusDokumenta.Rows.Add(-1, "Svi dokumenti")
-        _TablicaStatusDokumenta.Rows.Add(10, "U pripremi")
-        _TablicaStatusDokumenta.Rows.Add(30, "Poslan")
-        _TablicaStatusDokumenta.Rows.Add(40, "Dostavljen")
-        _TablicaStatusDokumenta.Rows.Add(45, "Ispisan")
-        _TablicaStatusDokumenta.Rows.Add(50, "Neuspjelo slanje")
-        _TablicaStatusDokumenta.Rows.Add(60, "Storniran")
+        _TablicaStatusDokumenta.Rows.Add(ERacunConnector.Models.InvoiceStatusMapper.InPreparation, "U pripremi")
+        _TablicaStatusDokumenta.Rows.Add(ERacunConnector.Models.InvoiceStatusMapper.Sent, "Poslan")
+        _TablicaStatusDokumenta.Rows.Add(ERacunConnector.Models.InvoiceStatusMapper.Delivered, "Dostavljen")
+        _TablicaStatusDokumenta.Rows.Add(ERacunConnector.Models.InvoiceStatusMapper.Printed, "Ispisan")
+        _TablicaStatusDokumenta.Rows.Add(ERacunConnector.Models.InvoiceStatusMapper.Failed, "Neuspjelo slanje")
+        _TablicaStatusDokumenta.Rows.Add(ERacunConnector.Models.InvoiceStatusMapper.Canceled, "Storniran")
 
         _TablicaVrstaDokumenta = New DataTable("TablicaVrstaDokumenta")
         With _TablicaVrstaDokumenta.Columns
@@ -1443,7 +1443,7 @@ Public Class ERacuni
             ' delivered.
             _redakZapis("IDDokument") = -1
             _redakZapis("VrstaDokumenta") = -2
-            _redakZapis("StatusDokumenta") = 40
+            _redakZapis("StatusDokumenta") = ERacunConnector.Models.InvoiceStatusMapper.Delivered
             _redakZapis("DatumObrade") = Now()
 
             Dim _accountingSupplierParty = racun.AccountingSupplierParty
@@ -1596,7 +1596,7 @@ Public Class ERacuni
 
         _redakZapis("IDDokument") = -1
         _redakZapis("VrstaDokumenta") = -4
-        _redakZapis("StatusDokumenta") = 40
+        _redakZapis("StatusDokumenta") = ERacunConnector.Models.InvoiceStatusMapper.Delivered
         _redakZapis("DatumObrade") = Now()
         _redakZapis("NAZIV_SENDER") = DajTekstXmlCvor(_root.SelectSingleNode("cac:AccountingSupplierParty/cac:Party/cac:PartyLegalEntity/cbc:RegistrationName", _ns))
         _redakZapis("OIB_SENDER") = DajTekstXmlCvor(_root.SelectSingleNode("cac:AccountingSupplierParty/cac:Party/cac:PartyLegalEntity/cbc:CompanyID", _ns))
@@ -1789,7 +1789,7 @@ Public Class ERacuni
             End If
             _redakZapis("IDDokument") = -1
             _redakZapis("VrstaDokumenta") = -2
-            _redakZapis("StatusDokumenta") = 40
+            _redakZapis("StatusDokumenta") = ERacunConnector.Models.InvoiceStatusMapper.Delivered
             _redakZapis("DatumObrade") = Now()
             _redakZapis("ElectronicID") = xmlNode("Receipt")("ElectronicID").InnerText
             _redakZapis("NAZIV_SENDER") = xmlNode(nazivDokumenta).FirstChild.FirstChild("cac:SenderParty")("cac:PartyLegalEntity")("cbc:RegistrationName").InnerText
@@ -2373,7 +2373,7 @@ Public Class ERacuni
 
         _redakZapis("IDDokument") = -1
         _redakZapis("VrstaDokumenta") = -2
-        _redakZapis("StatusDokumenta") = 40
+        _redakZapis("StatusDokumenta") = ERacunConnector.Models.InvoiceStatusMapper.Delivered
         _redakZapis("DatumObrade") = Now()
         _redakZapis("ElectronicID") = electronicId
         _redakZapis("NAZIV_SENDER") = DajNazivPosiljatelj(xmlNode, xmlNodeAtt)

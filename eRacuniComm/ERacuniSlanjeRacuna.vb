@@ -455,7 +455,7 @@ Public Class ERacuniSlanjeRacuna
                 ' nothing is recorded.
                 If Not _SendResponse Is Nothing AndAlso _SendResponse.ElectronicId.Length > 0 Then
                     ' A missing unified status is stored as 30.
-                    Dim statusBroj As Integer = _SendResponse.UnifiedStatusCode.GetValueOrDefault(30)
+                    Dim statusBroj As Integer = _SendResponse.UnifiedStatusCode.GetValueOrDefault(InvoiceStatusMapper.Sent)
                     ' The provider has already accepted the invoice here. If it cannot be
                     ' recorded, the row is reset to not sent and Nothing is returned. The user
                     ' is told to check with the provider before sending again.
