@@ -158,9 +158,9 @@ Public Class ERacuniSlanjeRacuna
     ''' With an ERacuni instance, each sent document is also added to or updated in its
     ''' TablicaDokumenti. Without one, only POSLANO is updated.
     ''' </summary>
-    Public Sub New(m_eRacuniBAza As ERacuni)
+    Public Sub New(m_eRacuniBaza As ERacuni)
         InicijalizirajTablice()
-        eRacunBaza = m_eRacuniBAza
+        eRacunBaza = m_eRacuniBaza
     End Sub
     ''' <summary>
     ''' Returns False only when the database insert fails. If the insert succeeds but the
@@ -185,10 +185,10 @@ Public Class ERacuniSlanjeRacuna
                 ' Runs only after the insert succeeded, so POSLANO = 1 always has a matching
                 ' database record.
                 redakRacun.Item("POSLANO") = 1
-                Dim eRacunBazaFound = True
+                Dim dodajNoviRedak = True
                 If Not (eRacunBaza Is Nothing) Then
                     Dim newrow As DataRow
-                    Dim eRacunBazaCopySent() As DataRow
+                    Dim redoviStarogId() As DataRow
                     ' A copy (CopyIndicator "1") always gets a new row. A resend that carries
                     ' StariElectronicID reuses the row of the old ID if it is on screen. This
                     ' mirrors the delete-then-insert in SpremiRedakRacunUBazu.
@@ -196,12 +196,12 @@ Public Class ERacuniSlanjeRacuna
                         newrow = eRacunBaza.TablicaDokumenti.NewRow()
                     Else
                         If redakRacun("StariElectronicID").ToString.Length > 0 Then
-                            eRacunBazaCopySent = eRacunBaza.TablicaDokumenti.Select("ElectronicID = '" & redakRacun.Item("StariElectronicID") & "'")
-                            If eRacunBazaCopySent.Length > 0 Then
-                                newrow = eRacunBazaCopySent(0)
+                            redoviStarogId = eRacunBaza.TablicaDokumenti.Select("ElectronicID = '" & redakRacun.Item("StariElectronicID") & "'")
+                            If redoviStarogId.Length > 0 Then
+                                newrow = redoviStarogId(0)
                                 ' False here means an existing row was reused, so it must not
                                 ' be added again.
-                                eRacunBazaFound = False
+                                dodajNoviRedak = False
                             Else
                                 newrow = eRacunBaza.TablicaDokumenti.NewRow()
                             End If
@@ -239,7 +239,7 @@ Public Class ERacuniSlanjeRacuna
                     newrow.Item("KolonaNaziv") = newrow.Item("NAZIV_PRIMATELJ")
                     newrow.Item("KolonaOIB") = newrow.Item("OIB_PRIMATELJ")
                     newrow.Item("KolonaMail") = newrow.Item("MAIL_PRIMATELJ")
-                    If Not eRacunBazaFound Then
+                    If Not dodajNoviRedak Then
                         ' A reused row already belongs to the table. Accepting its changes
                         ' keeps it from showing as modified.
                         newrow.AcceptChanges()
@@ -323,7 +323,7 @@ Public Class ERacuniSlanjeRacuna
 
                             Using commandDelete As SQLiteCommand = New SQLiteCommand("DELETE FROM ERacuni WHERE ElectronicID = @StariElectronicID", db, trans)
                                 commandDelete.Parameters.AddWithValue("@StariElectronicID", redakRacun("StariElectronicID").ToString())
-                                Dim deleteRows As Integer = DijagnostikaERacuna.Izmjeri(Of Integer)(
+                                DijagnostikaERacuna.Izmjeri(Of Integer)(
                                     "SlanjeRacuna.SpremiRedakRacunUBazu.db.ExecuteNonQuery.1",
                                     AddressOf commandDelete.ExecuteNonQuery, "")
                             End Using
@@ -335,10 +335,9 @@ Public Class ERacuniSlanjeRacuna
                             Return indexSent
                         End Using
                     End If
-                    Dim indexSent2 As Long = DijagnostikaERacuna.Izmjeri(Of Object)(
+                    Return DijagnostikaERacuna.Izmjeri(Of Object)(
                         "SlanjeRacuna.SpremiRedakRacunUBazu.db.ExecuteScalar.5",
                         AddressOf command.ExecuteScalar, "")
-                    Return indexSent2
                 End Using
             End Using
         End Using
