@@ -21,7 +21,7 @@ Public Class ERacuni
     Event FilterPromijenjen()
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Private _ConnString As String
-    Private Property COnnString As String
+    Private Property ConnString As String
         Get
             Return _ConnString
         End Get
@@ -247,8 +247,8 @@ Public Class ERacuni
     ''' provider and credentials stay those passed to the constructor. The result is always 0, as
     ''' the function has no Return.
     ''' </summary>
-    Public Function PromijeniFirmu(ByVal m_COnnString As String, ByVal m_dataPathString As String) As Byte
-        _ConnString = m_COnnString
+    Public Function PromijeniFirmu(ByVal m_ConnString As String, ByVal m_dataPathString As String) As Byte
+        _ConnString = m_ConnString
         _PutDoRootDirektorija = m_dataPathString
         ' The folders must exist before Popuni and any later download write into them.
         provjeriDirektorij()
@@ -352,7 +352,7 @@ Public Class ERacuni
     ''' 10000 is returned: with "a.pdf" and "a(1).pdf" taken, the result is "a(2).pdf". If all 10000
     ''' are taken, the original name comes back and is then overwritten.
     ''' </summary>
-    Public Function provjeriFIleName(ByVal _file_name_in As String) As String
+    Public Function provjeriFileName(ByVal _file_name_in As String) As String
         Dim _pomString As String = _file_name_in
         If File.Exists(_file_name_in) Then
             Dim _p_filename As String = Path.GetFileNameWithoutExtension(_file_name_in)
@@ -2408,14 +2408,14 @@ Public Class ERacuni
                 _redakZapis("FILE_NAME") = Path.GetFileName(_redakZapis("FILE_NAME").ToString)
                 Dim _privitci As String = String.Empty
                 ' The first node of the attachment envelope is the main file. Every further
-                ' sibling is saved under ATT, where provjeriFIleName picks a free name so equal
+                ' sibling is saved under ATT, where provjeriFileName picks a free name so equal
                 ' names do not overwrite each other.
                 If xmlNodeAtt.ParentNode.ChildNodes.Count > 1 Then
                     Directory.CreateDirectory(putanjaFolder & "\ATT")
                     For i = 1 To xmlNodeAtt.ParentNode.ChildNodes.Count - 1
                         _fileName = DajFileName(xmlNodeAtt.ParentNode.ChildNodes.Item(i))
                         If _fileName.Length > 0 Then
-                            _fileName = provjeriFIleName(putanjaFolder & "\ATT\" & _fileName.Replace("/", "_").Replace("\", "_").Replace(":", "_").Replace("""", "_").Replace("|", "_").Replace("?", "_").Replace("*", "_"))
+                            _fileName = provjeriFileName(putanjaFolder & "\ATT\" & _fileName.Replace("/", "_").Replace("\", "_").Replace(":", "_").Replace("""", "_").Replace("|", "_").Replace("?", "_").Replace("*", "_"))
                             If NapraviDatoteku(xmlNodeAtt.ParentNode.ChildNodes.Item(i)("cac:Attachment").FirstChild.InnerText, _fileName) = True Then
                                 If _privitci.Length > 0 Then
                                     _privitci = _privitci & ";" & Path.GetFileName(_fileName)
@@ -2958,7 +2958,7 @@ Public Class ERacuni
     ''' </summary>
     Public Sub Popuni(ByVal electronicID As String)
         Using DijagnostikaERacuna.Pocni("ERacuni.Popuni", "")
-            Dim iD As Integer = -1
+            Dim id As Integer = -1
             Using db_connection As New SQLiteConnection(_ConnString)
                 Try
                     DijagnostikaERacuna.Izvrsi("ERacuni.Popuni.db.Open", Sub() db_connection.Open(), DijagnostikaERacuna.Baza(db_connection.ConnectionString))
@@ -2967,15 +2967,15 @@ Public Class ERacuni
                     Dim o = DijagnostikaERacuna.Izmjeri(Of Object)("ERacuni.Popuni.db.ExecuteScalar.1", Function()
                                                                                                             Return sqlCmd.ExecuteScalar
                                                                                                         End Function, "")
-                    If Not o Is Nothing AndAlso o.ToString.Length > 0 Then iD = CInt(o)
+                    If Not o Is Nothing AndAlso o.ToString.Length > 0 Then id = CInt(o)
                 Catch ex As Exception
                     DijagnostikaERacuna.Greska(ex)
                 Finally
                     db_connection.Close()
                 End Try
             End Using
-            If iD > -1 Then
-                Popuni(iD)
+            If id > -1 Then
+                Popuni(id)
             End If
         End Using
     End Sub
