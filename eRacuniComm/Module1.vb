@@ -428,12 +428,12 @@ Public Module Module1
     End Function
 
     Public Function SanitizeFileName(ByVal fileName As String) As String
-        Dim x As Char() = IO.Path.GetInvalidFileNameChars()
+        Dim invalidChars As Char() = IO.Path.GetInvalidFileNameChars()
         Dim sanitizedFileName As String = fileName
         ' Each character that is invalid in a file name becomes "_". On Windows, "a/b:c" gives
         ' "a_b_c".
-        For Each i As Char In x
-            sanitizedFileName = sanitizedFileName.Replace(i.ToString(), "_")
+        For Each invalidChar As Char In invalidChars
+            sanitizedFileName = sanitizedFileName.Replace(invalidChar.ToString(), "_")
         Next
 
         Return sanitizedFileName
