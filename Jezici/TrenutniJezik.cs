@@ -39,7 +39,7 @@ namespace Jezici
         /// </summary>
         public string DajStringBroj(int Broj, int sta)
         {
-            string DajStringBroj = string.Empty;
+            string rezultat = string.Empty;
             // The connection is created once and kept in dbBrojevi, so repeated calls while an
             // amount is spelled out reuse it instead of connecting again.
             if (dbBrojevi == null)
@@ -100,14 +100,14 @@ namespace Jezici
                 // case the result stays empty.
                 if (cmdCommand.ExecuteScalar() != null)
                 {
-                    DajStringBroj = cmdCommand.ExecuteScalar().ToString();
+                    rezultat = cmdCommand.ExecuteScalar().ToString();
                 }
             }
             catch (Exception)
             {
             }
 
-            return DajStringBroj;
+            return rezultat;
         }
 
         [System.ComponentModel.DefaultValue("i")]
