@@ -66,25 +66,25 @@ namespace Jezici
                 {
                     case 3:
                         {
-                            sSQL = sSQL + ("Jedinicno,'') FROM IznosiBroj WHERE Broj = @Broj AND IDJezik = @IDJezik");
+                            sSQL = sSQL + "Jedinicno,'') FROM IznosiBroj WHERE Broj = @Broj AND IDJezik = @IDJezik";
                             break;
                         }
 
                     case 2:
                         {
-                            sSQL = sSQL + ("Tisuca,'') FROM IznosiBroj WHERE Broj = @Broj AND IDJezik = @IDJezik");
+                            sSQL = sSQL + "Tisuca,'') FROM IznosiBroj WHERE Broj = @Broj AND IDJezik = @IDJezik";
                             break;
                         }
 
                     case 1:
                         {
-                            sSQL = sSQL + ("Milion,'') FROM IznosiBroj WHERE Broj = @Broj AND IDJezik = @IDJezik");
+                            sSQL = sSQL + "Milion,'') FROM IznosiBroj WHERE Broj = @Broj AND IDJezik = @IDJezik";
                             break;
                         }
 
                     case 0:
                         {
-                            sSQL = sSQL + ("Milijarda,'') FROM IznosiBroj WHERE Broj = @Broj AND IDJezik = @IDJezik");
+                            sSQL = sSQL + "Milijarda,'') FROM IznosiBroj WHERE Broj = @Broj AND IDJezik = @IDJezik";
                             break;
                         }
                 }
