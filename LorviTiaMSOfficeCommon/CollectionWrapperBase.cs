@@ -63,8 +63,7 @@ namespace LorviTia.MSOffice.Common
                 // the caller.
                 if (copyBack[0]) index = (int)Microsoft.VisualBasic.CompilerServices.Conversions.ChangeType(args[0], typeof(int));
 
-                object o = nativeItem;
-                return WrapItem(o);
+                return WrapItem(nativeItem);
             }
         }
 

@@ -20,8 +20,7 @@ namespace LorviTia.MSOffice.Common
             if (obj is IWrapper)
             {
                 IWrapper wrapper = (IWrapper)obj;
-                object o = wrapper.GetWrappedObject();
-                return o;
+                return wrapper.GetWrappedObject();
             }
             else
             {
