@@ -42,7 +42,7 @@ namespace LorviTia.MSOffice.Common
         void Quit(bool callDispose)
         {
             object o = WrappedObject;
-            if ((o != null)) NewLateBinding.LateCall(o, null, "Quit", new object[] {}, null, null, null, true);
+            if (o != null) NewLateBinding.LateCall(o, null, "Quit", new object[] {}, null, null, null, true);
             m_QuitCalled = true;
             // DisposeInternal calls this with false, so Quit and Dispose never call each other in
             // a loop.

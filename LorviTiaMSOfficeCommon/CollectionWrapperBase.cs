@@ -61,7 +61,7 @@ namespace LorviTia.MSOffice.Common
 
                 // The written-back value only updates the local copy of index and does not reach
                 // the caller.
-                if (copyBack[0]) index = (int)Microsoft.VisualBasic.CompilerServices.Conversions.ChangeType(args[0], typeof(int));
+                if (copyBack[0]) index = (int)Conversions.ChangeType(args[0], typeof(int));
 
                 return WrapItem(nativeItem);
             }

@@ -37,7 +37,7 @@ namespace LorviTia.MSOffice.Common
             IDisposable childObject;
             // Runs backwards because each child removes itself from this list while it is
             // disposed.
-            for (int i = m_ChildObjects.Count - 1; i >= 0; i += -1)
+            for (int i = m_ChildObjects.Count - 1; i >= 0; i--)
             {
                 childObject = m_ChildObjects[i];
                 if (childObject != null) childObject.Dispose();

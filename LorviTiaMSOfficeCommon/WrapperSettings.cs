@@ -35,7 +35,7 @@ namespace LorviTia.MSOffice.Common
             get
             {
                 // Created on first access; there is no lock around the check.
-                if ((theOne == null)) theOne = new WrapperSettings();
+                if (theOne == null) theOne = new WrapperSettings();
                 return theOne;
             }
         }
