@@ -35,11 +35,9 @@ Public Class Range
                 ' Any array result, whatever its rank, goes through the conversion, while
                 ' scalars are returned unchanged.
                 If typ Is GetType(Array) Or typ.IsSubclassOf(GetType(Array)) Then
-                    Dim hodnotaAsArray = DirectCast(hodnota, Array)
-
                     ' Callers index from zero, e.g. A1:B3 comes from Excel with bounds (1 To
                     ' 3, 1 To 2) and is returned as (0 To 2, 0 To 1).
-                    hodnota = WrapperSettings.CorrectArrayToZeroBased(hodnotaAsArray)
+                    hodnota = WrapperSettings.CorrectArrayToZeroBased(DirectCast(hodnota, Array))
                 End If
             End If
 
@@ -65,8 +63,7 @@ Public Class Range
                 Dim typ = hodnota.GetType
 
                 If typ Is GetType(Array) Or typ.IsSubclassOf(GetType(Array)) Then
-                    Dim hodnotaAsArray = DirectCast(hodnota, Array)
-                    hodnota = WrapperSettings.CorrectArrayToZeroBased(hodnotaAsArray)
+                    hodnota = WrapperSettings.CorrectArrayToZeroBased(DirectCast(hodnota, Array))
                 End If
             End If
 
