@@ -173,8 +173,6 @@ Public Class FormaBackup
 
     Private Sub BackgroundWorkerSeljenjeBackup_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorkerSeljenjeBackup.DoWork
         Try
-            Dim Odgovor As String = String.Empty
-
             lbOpis.Text = "Upisujem u datoteku ..."
             Application.DoEvents()
             If Path.GetExtension(strFileOUT).ToUpper = ".ZIP" Then
