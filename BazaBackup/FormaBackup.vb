@@ -865,13 +865,13 @@ Public Class FormaBackup
             If InvokeRequired Then
                 ' BeginInvoke defers MainSub until after Shown returns, so the form is painted
                 ' before work begins.
-                Invoke(New p(AddressOf MainSub))
+                Invoke(New MainSubDelegate(AddressOf MainSub))
             Else
-                BeginInvoke(New p(AddressOf MainSub))
+                BeginInvoke(New MainSubDelegate(AddressOf MainSub))
             End If
         Catch ex As Exception
 
         End Try
     End Sub
-    Public Delegate Sub p()
+    Public Delegate Sub MainSubDelegate()
 End Class
