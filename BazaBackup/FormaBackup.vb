@@ -435,7 +435,7 @@ Public Class FormaBackup
     ''' Shared by both backup workers. On success PromijeniSliku starts Timer1; on failure Timer1 is
     ''' started directly. Either way the form closes after 5000 ms.
     ''' </summary>
-    Private Sub BackgroundWorker3_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerBackup.RunWorkerCompleted, BackgroundWorkerSeljenjeBackup.RunWorkerCompleted
+    Private Sub BackgroundWorkerBackup_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerBackup.RunWorkerCompleted, BackgroundWorkerSeljenjeBackup.RunWorkerCompleted
         If daljeBackround Then
             Try
                 lbOpis.Text = "Spremanje podataka je uspješno završeno"
@@ -668,7 +668,7 @@ Public Class FormaBackup
     ''' On success, starts the invoicing executable from the update tool's folder. All exceptions
     ''' are swallowed.
     ''' </summary>
-    Private Sub BackgroundWorker2_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerRestore.RunWorkerCompleted, BackgroundWorkerSeljenjeRestore.RunWorkerCompleted
+    Private Sub BackgroundWorkerRestore_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerRestore.RunWorkerCompleted, BackgroundWorkerSeljenjeRestore.RunWorkerCompleted
         Try
             If daljeBackround Then
                 lbOpis.Text = "Uvoz podataka je uspješno završen"
