@@ -526,14 +526,14 @@ Public Class FormaBackup
     End Sub
 
     ''' <summary>
-    ''' Rebuilds the database at m_str_file_aut from the copy at strFilePath, table by table. Target
+    ''' Rebuilds the database at strCiljnaBaza from the copy at strFilePath, table by table. Target
     ''' views, triggers and tables are dropped, tables are recreated from the attached copy's SQL
     ''' and filled with its rows, and then the copy's indexes, triggers and views are created. Views and
     ''' triggers go first and come back last because they depend on the tables; creating triggers
     ''' after the row copy keeps them from firing on the copied rows.
     ''' </summary>
-    Private Function RestoreFileGreska(ByVal strFilePath As String, ByVal m_str_file_aut As String) As Boolean
-        Using Connection As New Data.SQLite.SQLiteConnection("Data Source=" & m_str_file_aut & ";Version=3;New=False;Compress=True;")
+    Private Function RestoreFileGreska(ByVal strFilePath As String, ByVal strCiljnaBaza As String) As Boolean
+        Using Connection As New Data.SQLite.SQLiteConnection("Data Source=" & strCiljnaBaza & ";Version=3;New=False;Compress=True;")
             Dim CommandSQLite As Data.SQLite.SQLiteCommand
             Dim tnT As Data.SQLite.SQLiteTransaction = Nothing
 
