@@ -286,14 +286,14 @@ Public Class FormaBackup
             ' 4. Stage: Running the database update process
             lbOpis.Text = "Provjeravam strukturu baze ..."
             Application.DoEvents()
-            Dim strUAC As String = "RESTORE" & "*" & _PodatciDirektorij
+            Dim strArgumenti As String = "RESTORE" & "*" & _PodatciDirektorij
             Dim ProcessInstall As New System.Diagnostics.Process
 
             Try
                 With ProcessInstall.StartInfo
                     ' Spaces are sent as "<SPACE>", the same encoding this program decodes from
                     ' its own arguments.
-                    .Arguments = strUAC.Replace(" ", "<SPACE>")
+                    .Arguments = strArgumenti.Replace(" ", "<SPACE>")
                     .WindowStyle = ProcessWindowStyle.Normal
                     ' strUpdateBazePath may be either the tool's full path or its folder. The
                     ' EndsWith test is case-sensitive.
@@ -498,12 +498,12 @@ Public Class FormaBackup
             Application.DoEvents()
             ' Arguments are UPDATE*0*firm id*database folder. The window is hidden here, unlike
             ' the folder restore.
-            Dim str_uac As String = "UPDATE*0*" & IDFirme.ToString & "*" & Path.GetDirectoryName(strFileOUT)
+            Dim strArgumenti As String = "UPDATE*0*" & IDFirme.ToString & "*" & Path.GetDirectoryName(strFileOUT)
             Dim ProcessInstall As New System.Diagnostics.Process
 
             Try
                 With ProcessInstall.StartInfo
-                    .Arguments = str_uac.Replace(" ", "<SPACE>")
+                    .Arguments = strArgumenti.Replace(" ", "<SPACE>")
                     .WindowStyle = ProcessWindowStyle.Hidden
                     .FileName = IIf(Me.strUpdateBazePath.EndsWith("UpdateBaze.exe"), Me.strUpdateBazePath, Path.Combine(Me.strUpdateBazePath, "UpdateBaze.exe")).ToString
                     .UseShellExecute = True
