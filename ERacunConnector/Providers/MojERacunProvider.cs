@@ -783,7 +783,7 @@ namespace ERacunConnector.Providers
                 ElectronicId = document.ElectronicId.ToString(CultureInfo.InvariantCulture),
                 InvoiceNumber = document.DocumentNr ?? string.Empty,
                 ReceivedAt = ParseDate(document.Updated),
-                IssuedAt = ParseDate(document.Issued) ?? default(DateTime?),
+                IssuedAt = ParseDate(document.Issued),
                 SenderName = document.SenderBusinessName ?? string.Empty,
                 SenderVatId = document.SenderBusinessNumber ?? string.Empty,
                 ProviderStatusCode = document.StatusId.HasValue ? document.StatusId.Value.ToString(CultureInfo.InvariantCulture) : null,
