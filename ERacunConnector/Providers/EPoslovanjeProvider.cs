@@ -291,14 +291,13 @@ namespace ERacunConnector.Providers
                     throw new InvalidOperationException("ePoslovanje document response did not include XML payload.");
                 }
 
-                var xml = parsed.Document;
                 results.Add(new ReceivedInvoice
                 {
                     ElectronicId = document.Id.ToString(CultureInfo.InvariantCulture),
                     InvoiceNumber = document.DocumentId ?? string.Empty,
                     ReceivedAt = ParseDate(document.InsertedOn) ?? DateTime.UtcNow,
                     SenderName = document.SupplierPartyName ?? string.Empty,
-                    PayloadXml = xml
+                    PayloadXml = parsed.Document
                 });
             }
 
@@ -366,7 +365,6 @@ namespace ERacunConnector.Providers
                 throw new InvalidOperationException("ePoslovanje document response did not include XML payload.");
             }
 
-            var xml = parsed.Document;
             return new List<ReceivedInvoice>
             {
                 new ReceivedInvoice
@@ -375,7 +373,7 @@ namespace ERacunConnector.Providers
                     InvoiceNumber = document.DocumentId ?? string.Empty,
                     ReceivedAt = ParseDate(document.InsertedOn) ?? DateTime.UtcNow,
                     SenderName = document.SupplierPartyName ?? string.Empty,
-                    PayloadXml = xml
+                    PayloadXml = parsed.Document
                 }
             };
         }
