@@ -2609,12 +2609,12 @@ Public Class OpcijeTvrtka
                         Case "System.Drawing.Color"
                             Dim param() As String = attr.Value.Split(";".ToCharArray)
                             If param.Length = 4 Then
-                                nr = CInt(param(0))
-                                ng = CInt(param(1))
-                                nb = CInt(param(2))
-                                alfa = CInt(param(3))
+                                alfa = CInt(param(0))
+                                nr = CInt(param(1))
+                                ng = CInt(param(2))
+                                nb = CInt(param(3))
 
-                                fi.SetValue(Me, System.Drawing.Color.FromArgb(nr, ng, nb, alfa))
+                                fi.SetValue(Me, System.Drawing.Color.FromArgb(alfa, nr, ng, nb))
                             End If
 
                         Case "System.Drawing.Font"
