@@ -2687,7 +2687,6 @@ Public Class OpcijeTvrtka
     Public Function UcitajOpcije() As Boolean
 
         Dim doc As New XmlDocument
-        Dim varijable As String
         Using con As New SQLiteConnection(bOpcijeLokalno.ConnectionStringJezici)
 
             Try
@@ -2703,8 +2702,7 @@ Public Class OpcijeTvrtka
 
                 ElseIf _Varijable.ToString.Length > 0 Then
 
-                    varijable = _Varijable.ToString
-                    doc.LoadXml(varijable)
+                    doc.LoadXml(_Varijable.ToString)
 
                     UcitajOpcije = True
                 Else
