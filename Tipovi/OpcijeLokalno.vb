@@ -1305,17 +1305,17 @@ Public Class OpcijeLokalno
     Function ProvijeraUserName(UserName As String) As Boolean
         If UserName = "Infarkt" Or UserName = "master" Then Return True
 
-        Using ConnString As New SQLite.SQLiteConnection(_ConnectionString)
+        Using connection As New SQLite.SQLiteConnection(_ConnectionString)
             Try
-                ConnString.Open()
+                connection.Open()
 
                 Dim command As SQLite.SQLiteCommand =
-                    New SQLite.SQLiteCommand("SELECT Ime FROM Operateri WHERE Aktivan >0 AND Sifra = @Sifra LIMIT 1", ConnString)
+                    New SQLite.SQLiteCommand("SELECT Ime FROM Operateri WHERE Aktivan >0 AND Sifra = @Sifra LIMIT 1", connection)
                 command.Parameters.AddWithValue("@Sifra", UserName)
 
-                Dim reader As Object = command.ExecuteScalar
+                Dim ime As Object = command.ExecuteScalar
 
-                If reader IsNot Nothing AndAlso (Not reader.Equals(DBNull.Value)) Then
+                If ime IsNot Nothing AndAlso (Not ime.Equals(DBNull.Value)) Then
                     Return True
                 Else
                     Return False
@@ -1324,8 +1324,8 @@ Public Class OpcijeLokalno
                 MsgBox("Došlo je do greške kod prijave operatera !!!" & vbCrLf & "Opis greške :" & ex.Message, MsgBoxStyle.Critical, "Greška")
                 Return False
             Finally
-                ConnString.Close()
-                ConnString.Dispose()
+                connection.Close()
+                connection.Dispose()
             End Try
         End Using
     End Function
@@ -1337,12 +1337,12 @@ Public Class OpcijeLokalno
     ''' <param name="lozinka">Lozinka operatera</param>
     ''' <returns>ID operatera ili -1</returns>
     Function ProvijeraLozinka(ByVal UserName As String, ByVal lozinka As String) As Integer
-        Using ConnString As New SQLite.SQLiteConnection(_ConnectionString)
+        Using connection As New SQLite.SQLiteConnection(_ConnectionString)
             Try
-                ConnString.Open()
+                connection.Open()
 
                 Dim command As SQLite.SQLiteCommand =
-                    New SQLite.SQLiteCommand("SELECT Lozinka, ID FROM Operateri WHERE Aktivan >0 AND Sifra = @Sifra", ConnString)
+                    New SQLite.SQLiteCommand("SELECT Lozinka, ID FROM Operateri WHERE Aktivan >0 AND Sifra = @Sifra", connection)
                 command.Parameters.AddWithValue("@Sifra", UserName)
 
                 Dim reader As SQLite.SQLiteDataReader = command.ExecuteReader(CommandBehavior.SingleRow)
@@ -1364,8 +1364,8 @@ Public Class OpcijeLokalno
                 MsgBox("Došlo je do greške kod prijave operatera !!!" & vbCrLf & "Opis greške :" & ex.Message, MsgBoxStyle.Critical, "Greška")
                 ProvijeraLozinka = -1
             Finally
-                ConnString.Close()
-                ConnString.Dispose()
+                connection.Close()
+                connection.Dispose()
             End Try
         End Using
     End Function
