@@ -46,8 +46,8 @@ Public Class SidreneLokacijePostavke
         ' above zero and type, code and address are all filled. Otherwise the list is empty and
         ' ViseLokacija stays False.
         If tvrtka Is Nothing Then
-            Dim db5Postojeca = opcije IsNot Nothing AndAlso opcije.ID > 0
-            If db5Postojeca AndAlso Not String.IsNullOrWhiteSpace(opcije.SidreneOblikObjekta) AndAlso
+            Dim postojeceOpcije = opcije IsNot Nothing AndAlso opcije.ID > 0
+            If postojeceOpcije AndAlso Not String.IsNullOrWhiteSpace(opcije.SidreneOblikObjekta) AndAlso
                Not String.IsNullOrWhiteSpace(opcije.SidreneOznakaObjekta) AndAlso
                Not String.IsNullOrWhiteSpace(opcije.SidreneAdresaObjekta) Then
                 rezultat.Lokacije.Add(New SidrenaLokacija() With {.Oblik = opcije.SidreneOblikObjekta, .Oznaka = opcije.SidreneOznakaObjekta, .Adresa = opcije.SidreneAdresaObjekta, .PrefiksDatoteke = "Cjenik"})
