@@ -122,8 +122,8 @@ Public Class SidreneCijeneOpcije
         Dim el As Xml.XmlElement = CType(doc.DocumentElement.FirstChild(), Xml.XmlElement)
 
         ' ID and IsExecuted are read-only, so they are never written to or read from the XML.
-        Dim tipSvojstava = GetType(SidreneCijeneOpcije).GetProperties()
-        For Each svojstvo In tipSvojstava
+        Dim svojstva = GetType(SidreneCijeneOpcije).GetProperties()
+        For Each svojstvo In svojstva
 
             If svojstvo.CanWrite Then
                 Dim vrijednost = svojstvo.GetValue(Me, Nothing)
