@@ -1,5 +1,5 @@
 ''' <summary>
-''' The main program's printing class. Part 001 only keeps a field of this type (kPrintanje) and
+''' The main program's printing class. eRacuniComm only keeps a field of this type (kPrintanje) and
 ''' calls nothing on it.
 ''' </summary>
 Public Class Printanje
