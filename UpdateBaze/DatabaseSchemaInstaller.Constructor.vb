@@ -338,9 +338,8 @@ Partial Public Class DatabaseSchemaInstaller
             ' promjene u tablici AvansRacun
             dbkomanda.CommandText = "SELECT ID, IDAvans FROM AvansRacunPorezi WHERE Osnovica <0"
             Dim dtAvansi As New DataTable("Avansi")
-            Dim dCommand As DataColumnCollection = dtAvansi.Columns
-            dCommand.Add("ID", GetType(Int32))
-            dCommand.Add("IDAvans", GetType(Int32))
+            dtAvansi.Columns.Add("ID", GetType(Int32))
+            dtAvansi.Columns.Add("IDAvans", GetType(Int32))
             ' The IDs are copied into a DataTable first, because the reader must be closed before
             ' the same command can run the updates.
             Dim dbTest As SQLiteDataReader = dbkomanda.ExecuteReader
