@@ -17,7 +17,7 @@ Partial Public Class DatabaseSchemaInstaller
         ' END. Such a semicolon would split the statement into pieces that fail one by one and get
         ' reported separately. None of the literals shown here contain one, including 'PDV 25%',
         ' '€' and the strftime formats.
-        Dim Rows() As String = "CREATE TABLE IF NOT EXISTS Artikli (
+        Dim Naredbe() As String = "CREATE TABLE IF NOT EXISTS Artikli (
     Cijena             DECIMAL,
     TBP                INTEGER,
     NabCijena          DECIMAL,
@@ -3876,16 +3876,16 @@ INSERT INTO Valute (
         ' The pieces run in the order they appear in the string. That order keeps tables before
         ' indexes, views and seed rows, so new statements must go in the right place in the
         ' string, not just anywhere.
-        For I = 0 To Rows.Length - 1
+        For I = 0 To Naredbe.Length - 1
             ' Splitting at the last semicolon leaves a piece made only of whitespace. The Trim
             ' check skips it and any other empty piece, so only real statements reach the
             ' database.
-            If Rows(I).Trim() <> String.Empty Then
+            If Naredbe(I).Trim() <> String.Empty Then
                 ' The caller's command object is reused for every statement, and only CommandText
                 ' changes. Its connection, transaction and any parameters stay as the caller set
                 ' them. If dbKomanda is Nothing, this line throws before the Try, and the
                 ' exception leaves the method instead of going into the report.
-                dbKomanda.CommandText = Rows(I)
+                dbKomanda.CommandText = Naredbe(I)
                 ' Only ExecuteNonQuery sits inside the Try. If the connection is closed or
                 ' unusable, every statement fails in turn and each one is written to the report,
                 ' and no exception reaches the caller.
@@ -3901,7 +3901,7 @@ INSERT INTO Valute (
                     ' grows with every failed statement. A rerun on an existing database can add
                     ' over twenty entries for the seeds and ERacuniView alone.
                     CreateDatabase &= "Greška kod izvršavanja naredbe: " & vbNewLine &
-                    Rows(I) & vbNewLine &
+                    Naredbe(I) & vbNewLine &
                     "Opis greške: " & ex.Message & vbNewLine & vbNewLine
                 End Try
             End If
