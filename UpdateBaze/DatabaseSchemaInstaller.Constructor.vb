@@ -80,12 +80,10 @@ Partial Public Class DatabaseSchemaInstaller
                     ' no part in the create-or-update choice.
                     dbkomanda = New SQLiteCommand("SELECT name, sql, type FROM SQLITE_MASTER where type='table'", dbvezaTable)
                     dbSQL = dbkomanda.ExecuteReader
-                    Dim readerTable As SQLiteDataReader = dbSQL
-                    While readerTable.Read
-                        dtName.Rows.Add(New Object() {readerTable.Item(0), readerTable.Item(1), readerTable.Item(2)})
+                    While dbSQL.Read
+                        dtName.Rows.Add(New Object() {dbSQL.Item(0), dbSQL.Item(1), dbSQL.Item(2)})
                     End While
-                    readerTable.Close()
-                    readerTable = Nothing
+                    dbSQL.Close()
 
                     ' pskaj da li postoji barem 1 tablica
                     If dtName.Select("type = 'table'", "naziv").Length > 0 Then
@@ -148,12 +146,10 @@ Partial Public Class DatabaseSchemaInstaller
 
                         dtName.Rows.Clear()
 
-                        Dim readerTable As SQLiteDataReader = dbSQL
-                        While readerTable.Read
-                            dtName.Rows.Add(New Object() {readerTable.Item(0), readerTable.Item(1), readerTable.Item(2)})
+                        While dbSQL.Read
+                            dtName.Rows.Add(New Object() {dbSQL.Item(0), dbSQL.Item(1), dbSQL.Item(2)})
                         End While
-                        readerTable.Close()
-                        readerTable = Nothing
+                        dbSQL.Close()
 
                         Dim resRows() As DataRow = dtName.Select("type = 'table'", "naziv")
 
@@ -206,12 +202,10 @@ Partial Public Class DatabaseSchemaInstaller
 
                         dtName.Rows.Clear()
 
-                        Dim readerTable As SQLiteDataReader = dbSQL
-                        While readerTable.Read
-                            dtName.Rows.Add(New Object() {readerTable.Item(0), readerTable.Item(1), readerTable.Item(2)})
+                        While dbSQL.Read
+                            dtName.Rows.Add(New Object() {dbSQL.Item(0), dbSQL.Item(1), dbSQL.Item(2)})
                         End While
-                        readerTable.Close()
-                        readerTable = Nothing
+                        dbSQL.Close()
 
                         Dim resRows() As DataRow = dtName.Select("type = 'table'", "naziv")
 
@@ -253,12 +247,10 @@ Partial Public Class DatabaseSchemaInstaller
 
                         dtName.Rows.Clear()
 
-                        Dim readerTable As SQLiteDataReader = dbSQL
-                        While readerTable.Read
-                            dtName.Rows.Add(New Object() {readerTable.Item(0), readerTable.Item(1), readerTable.Item(2)})
+                        While dbSQL.Read
+                            dtName.Rows.Add(New Object() {dbSQL.Item(0), dbSQL.Item(1), dbSQL.Item(2)})
                         End While
-                        readerTable.Close()
-                        readerTable = Nothing
+                        dbSQL.Close()
 
                         Dim resRows() As DataRow = dtName.Select("type = 'table'", "naziv")
 
